@@ -327,9 +327,9 @@ Public Class Communication
                 End If
 
                 Dim NCI As ConnectionInfo = CType(result.AsyncState, ConnectionInfo)
-                NMI.Connections.Add(NCI)
-
                 NCI.AcceptClient(result)
+                ' Added only once its Client is set, since the monitor pass reads it at once.
+                NMI.Connections.Add(NCI)
                 ' Accepting is re-armed straight away so the next client can connect while this
                 ' one is set up.
                 ListenForNewClient()

@@ -427,11 +427,11 @@ Public Class Ethernet
             ' Finish accepting the connection.
             Dim connectionInfo = DirectCast(result.AsyncState, ConnectionInfo)
 
-            ' Add the connection to the list of open connections.
-            monitorInfo.Connections.Add(connectionInfo)
-
             ' Accept the client connection.
             connectionInfo.AcceptClient(result)
+
+            ' Add the connection to the list of open connections, now that its Client is set.
+            monitorInfo.Connections.Add(connectionInfo)
 
             ' Listen for the next client.
             ListenForNewClient()
@@ -619,6 +619,7 @@ Public Class Ethernet
             ' that passed the check, which is the value callers see after the event.
             _ActiveConnections = ActiveClientList.Count
             ActiveClientArray = ActiveClientList.ToArray
+            _ActiveClients = ActiveClientList
 
             RaiseEvent ActiveClientsChanged()
 
@@ -727,14 +728,12 @@ Public Class Ethernet
 
                 If pr.Status <> IPStatus.Success Then Return False
 
-                ' The constructor catches a failed connect itself and leaves Stream Nothing, and
-                ' AwaitData then starts no read.
+                ' The constructor catches a failed connect itself, leaves Stream Nothing and
+                ' _ConnectionActive False, and AwaitData then starts no read.
                 _Connection = New ConnectionInfo(IP, port, AddressOf InvokeAppendOutput)
                 _Connection.AwaitData()
 
-                _ConnectionActive = True
-
-                Return True
+                Return _ConnectionActive
 
             Catch
                 _ConnectionActive = False
@@ -764,9 +763,7 @@ Public Class Ethernet
                 _Connection = New ConnectionInfo(IPAddress.Parse(IP), port, AddressOf InvokeAppendOutput)
                 _Connection.AwaitData()
 
-                _ConnectionActive = True
-
-                Return True
+                Return _ConnectionActive
 
 
             Catch
@@ -1362,30 +1359,35 @@ Public Class Ethernet
 
         Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
 
-            Dim state As StateObject = CType(ar.AsyncState, StateObject)
+            Try
+                Dim state As StateObject = CType(ar.AsyncState, StateObject)
 
-            Dim tempsocket As Socket
-            tempsocket = state.workSocket
+                Dim tempsocket As Socket
+                tempsocket = state.workSocket
 
-            Dim read As Integer = tempsocket.EndReceive(ar)
-            If read > 0 Then
-                state.sb.Append(System.Text.Encoding.ASCII.GetString(state.buffer, 0, read))
-                tempsocket.BeginReceive(state.buffer, 0, StateObject.BufferSize, SocketFlags.None, New AsyncCallback(AddressOf Me.ReceiveCallback), state)
+                Dim read As Integer = tempsocket.EndReceive(ar)
+                If read > 0 Then
+                    state.sb.Append(System.Text.Encoding.ASCII.GetString(state.buffer, 0, read))
+                    tempsocket.BeginReceive(state.buffer, 0, StateObject.BufferSize, SocketFlags.None, New AsyncCallback(AddressOf Me.ReceiveCallback), state)
 
-                ReDim DataBuff(read - 1)
+                    ReDim DataBuff(read - 1)
 
-                Array.Copy(state.buffer, DataBuff, read)
+                    Array.Copy(state.buffer, DataBuff, read)
 
-                AddData(DataBuff)
+                    AddData(DataBuff)
 
-            Else
-                ' A zero-byte receive means the peer closed the connection; the text collected so
-                ' far is kept and waiters on receiveDone are released. No new receive is started.
-                If state.sb.Length > 1 Then
-                    response = state.sb.ToString()
+                Else
+                    ' A zero-byte receive means the peer closed the connection; the text collected so
+                    ' far is kept and waiters on receiveDone are released. No new receive is started.
+                    If state.sb.Length > 1 Then
+                        response = state.sb.ToString()
+                    End If
+                    receiveDone.Set()
                 End If
-                receiveDone.Set()
-            End If
+            Catch ex As Exception
+                ' The receive ended in an error, such as the socket being disconnected while it
+                ' was pending; the receive loop ends here.
+            End Try
         End Sub
 
         Private DataBuff() As Byte = New Byte(0) {}

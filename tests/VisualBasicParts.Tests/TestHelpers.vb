@@ -18,4 +18,23 @@ Friend Module TestHelpers
         Return condition()
     End Function
 
+
+    ''' <summary>
+    ''' One read of what has arrived on a plain socket, waiting up to two seconds.
+    ''' </summary>
+    Public Function Receive(client As Net.Sockets.TcpClient) As Byte()
+        Dim buffer(4095) As Byte
+        client.ReceiveTimeout = 2000
+        Dim count = client.GetStream().Read(buffer, 0, buffer.Length)
+        Return buffer.Take(count).ToArray()
+    End Function
+
+    Public Function ReceiveString(client As Net.Sockets.TcpClient) As String
+        Return Text.Encoding.ASCII.GetString(Receive(client))
+    End Function
+
+    Public Function LocalPort(client As Net.Sockets.TcpClient) As Integer
+        Return CType(client.Client.LocalEndPoint, Net.IPEndPoint).Port
+    End Function
+
 End Module
