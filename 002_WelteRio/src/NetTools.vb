@@ -498,6 +498,17 @@ lBl_RestartUDP:
             End Get
         End Property
 
+        ''' <summary>
+        ''' The offline addresses, and the online ones with their MACs; Nothing while the worker is
+        ''' running.
+        ''' </summary>
+        ReadOnly Property Netpopulation As AutoNet
+            Get
+                If _ThreadBusy Then Return Nothing
+                Return _Netpopulation
+            End Get
+        End Property
+
         ReadOnly Property Busy As Boolean
             Get
                 Return _ThreadBusy

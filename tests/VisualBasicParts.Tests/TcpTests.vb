@@ -12,7 +12,9 @@ Public Class TcpTests
         AddHandler server.ActiveClientsChanged, Sub() Threading.Interlocked.Increment(changes)
         Assert.True(server.Server_start(47101))
         Assert.True(server.ConnectionActive)
-        Using a As New TcpClient("127.0.0.1", 47101), b As New TcpClient("127.0.0.1", 47101)
+        Using a As New TcpClient("127.0.0.1", 47101)
+            Assert.True(WaitFor(Function() server.ActiveConnections = 1))
+            Dim b As New TcpClient("127.0.0.1", 47101)
             Assert.True(WaitFor(Function() server.ActiveConnections = 2))
             Assert.True(changes >= 2)
             Dim clients = server.GetActiveClients
@@ -54,7 +56,9 @@ Public Class TcpTests
         Dim handler As CommEthernet.TCP_server.ActiveClientsChangedEventHandler = Sub() Threading.Interlocked.Increment(changes)
         AddHandler CommEthernet.TCP_server.ActiveClientsChanged, handler
         Try
-            Using a As New TcpClient("127.0.0.1", 47102), b As New TcpClient("127.0.0.1", 47102)
+            Using a As New TcpClient("127.0.0.1", 47102)
+                Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 1))
+                Dim b As New TcpClient("127.0.0.1", 47102)
                 Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 2))
                 Assert.True(changes >= 2)
                 Dim clients = CommEthernet.TCP_server.GetActiveClients
