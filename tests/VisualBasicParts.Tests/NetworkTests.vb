@@ -92,7 +92,7 @@ Public Class NetworkTests
             While udp.Readavailable() IsNot Nothing : End While
             Assert.True(udp.Send_BroadcastMessage(Discover))
             Assert.Contains(DeviceIP, Text.Encoding.ASCII.GetString(AwaitReply(AddressOf udp.Readavailable)))
-            Assert.True(events >= 1)
+            Assert.True(WaitFor(Function() events >= 1))
             Assert.True(udp.Send_BroadcastMessage(Chr(&H10) & "discover"))
             Assert.NotNull(AwaitReply(AddressOf udp.Readavailable))
         Finally
@@ -111,7 +111,7 @@ Public Class NetworkTests
             Assert.True(udp.Send_BroadcastMessage(Discover))
             Dim reply = AwaitReply(AddressOf udp.Readavailable)
             Assert.Contains("<Item key=""IPAddress"" value=""" & DeviceIP & """/>", Text.Encoding.ASCII.GetString(reply))
-            Assert.True(events >= 1)
+            Assert.True(WaitFor(Function() events >= 1))
         Finally
             Assert.True(udp.UDP_Close())
         End Try

@@ -16,7 +16,7 @@ Public Class TcpTests
             Assert.True(WaitFor(Function() server.ActiveConnections = 1))
             Dim b As New TcpClient("127.0.0.1", 47101)
             Assert.True(WaitFor(Function() server.ActiveConnections = 2))
-            Assert.True(changes >= 2)
+            Assert.True(WaitFor(Function() changes >= 2))
             Dim clients = server.GetActiveClients
             Assert.Equal({LocalPort(a), LocalPort(b)}.OrderBy(Function(p) p), clients.Select(Function(c) c.RemotePort).OrderBy(Function(p) p))
 
@@ -45,6 +45,8 @@ Public Class TcpTests
             Assert.False(server.ConnectionActive)
             Assert.Empty(Receive(a))
             Assert.Empty(Receive(b))
+            Assert.True(WaitFor(Function() server.ActiveConnections = 0))
+            b.Close()
         End Using
     End Sub
 
@@ -60,7 +62,7 @@ Public Class TcpTests
                 Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 1))
                 Dim b As New TcpClient("127.0.0.1", 47102)
                 Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 2))
-                Assert.True(changes >= 2)
+                Assert.True(WaitFor(Function() changes >= 2))
                 Dim clients = CommEthernet.TCP_server.GetActiveClients
 
                 b.GetStream().Write({7, 0, 7}, 0, 3)
@@ -82,6 +84,9 @@ Public Class TcpTests
                 Assert.True(CommEthernet.TCP_server.Server_stop())
                 Assert.False(CommEthernet.TCP_server.ConnectionActive)
                 Assert.Empty(Receive(a))
+                ' The monitor's last pass has closed and dropped both before the restart.
+                Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 0))
+                b.Close()
             End Using
 
             Assert.True(CommEthernet.TCP_server.Server_start(47103))
