@@ -64,10 +64,13 @@ uint32_t SendARP(uint32_t DestIP, uint32_t SrcIP, unsigned char *pMacAddr, int32
     if (*PhyAddrLen < 6)
         return ERROR_INVALID_USER_BUFFER;
     if (!arp_lookup(DestIP, mac)) {
+        int found = 0;
         prompt_arp(DestIP);
-        for (int i = 0; i < 20 && !arp_lookup(DestIP, mac); i++)
+        for (int i = 0; i < 20 && !found; i++) {
             usleep(50000);
-        if (!arp_lookup(DestIP, mac))
+            found = arp_lookup(DestIP, mac);
+        }
+        if (!found)
             return ERROR_BAD_NET_NAME;
     }
     memcpy(pMacAddr, mac, 6);

@@ -52,8 +52,7 @@ Public Class TcpTests
 
     <Fact>
     Public Sub CommunicationServer_ReceivesSendsToAllAndToOneStopsAndRestarts()
-        Dim server = CommEthernet.TCP_server.Server_start(47102)
-        Assert.True(server)
+        Assert.True(CommEthernet.TCP_server.Server_start(47102))
         Dim changes As Integer = 0
         Dim handler As CommEthernet.TCP_server.ActiveClientsChangedEventHandler = Sub() Threading.Interlocked.Increment(changes)
         AddHandler CommEthernet.TCP_server.ActiveClientsChanged, handler
