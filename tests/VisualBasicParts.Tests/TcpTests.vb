@@ -158,14 +158,13 @@ Public Class TcpTests
         End Try
     End Sub
 
+#Disable Warning BC40000 ' Socket_Client is marked obsolete
     <Fact>
     Public Sub SocketClient_SendsReceivesAndDisconnectsWithAPendingReceive()
         Dim listener As New TcpListener(IPAddress.Loopback, 47106)
         listener.Start()
         Try
-#Disable Warning BC40008 ' Socket_Client is marked obsolete
             Dim client As New WelteRio.Ethernet.Socket_Client
-#Enable Warning BC40008
             Assert.True(client.Client_Connect("127.0.0.1", 47106))
             Using peer = listener.AcceptTcpClient()
                 Assert.True(client.IsConnected)
@@ -188,5 +187,6 @@ Public Class TcpTests
             listener.Stop()
         End Try
     End Sub
+#Enable Warning BC40000
 
 End Class
