@@ -1169,9 +1169,6 @@ Public Class Communication
             ' so a rejected setting such as Stopbits.none, which SerialPort does not accept,
             ' throws to the caller instead of showing a message box.
             SP = New System.IO.Ports.SerialPort(If(String.IsNullOrEmpty(comport), "COM1", comport), CInt(Baudr), parity, CInt(databits), CType(stopbits, System.IO.Ports.StopBits))
-            ' A threshold of 1 raises DataReceived as soon as any byte arrives, so one device
-            ' message can reach the handler in several pieces.
-            SP.ReceivedBytesThreshold = 1
             Try
                 SP.ReadTimeout = timeout
                 SP.Open()
@@ -1198,7 +1195,6 @@ Public Class Communication
             If Not SP Is Nothing Then SP.Close()
             _SerialStarted = False
             SP = New System.IO.Ports.SerialPort(If(String.IsNullOrEmpty(comport), "COM1", comport), CInt(Baudr), parity, CInt(databits), CType(stopbits, System.IO.Ports.StopBits))
-            SP.ReceivedBytesThreshold = 1
             Try
                 SP.ReadTimeout = Timeout
                 SP.NewLine = Chr(ReadTo)

@@ -88,7 +88,6 @@ Public Class Serial
             SP.Close()
         End If
         SP = New System.IO.Ports.SerialPort(comport, Baudr, parity, databits, stopbits)
-        SP.ReceivedBytesThreshold = 1 'trigger event as soon ...
 
         Try
             SP.ReadTimeout = timeout
@@ -112,7 +111,6 @@ Public Class Serial
         End If
         _SerialStarted = 0
         SP = New System.IO.Ports.SerialPort(comport, Baudr, parity, databits, stopbits)
-        SP.ReceivedBytesThreshold = 1 'trigger event as soon ...
 
         Try
             SP.ReadTimeout = Timeout

@@ -1,0 +1,75 @@
+Imports Xunit
+Imports CommSerial = Communication_DLL_Final.Communication.Serial
+
+Public Class SerialTests
+
+    ''' <summary>
+    ''' The other end of a serial line: socat makes a pty whose one end is the port (Port) and
+    ''' writes what arrives there to a file (Received). /dev/ptmx here is not the mounted
+    ''' /dev/pts's, hence the bind mount in a mount namespace of socat's own.
+    ''' </summary>
+    Private NotInheritable Class PtyPeer
+        Implements IDisposable
+        Private ReadOnly folder As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
+        Private ReadOnly socat As Process
+        Public ReadOnly Property Port As String = IO.Path.Combine(folder, "tty")
+
+        Public Sub New()
+            IO.Directory.CreateDirectory(folder)
+            socat = Process.Start("unshare", "-m sh -c 'mount --bind /dev/pts/ptmx /dev/ptmx; exec socat -u pty,raw,echo=0,link=" &
+                                  Port & " OPEN:" & IO.Path.Combine(folder, "received") & ",creat'")
+            Assert.True(WaitFor(Function() IO.File.Exists(Port)))
+        End Sub
+
+        Public Function Received() As Byte()
+            Dim file = IO.Path.Combine(folder, "received")
+            Return If(IO.File.Exists(file), IO.File.ReadAllBytes(file), New Byte() {})
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Not socat.HasExited Then socat.Kill()
+            socat.WaitForExit()
+            IO.Directory.Delete(folder, True)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub WelteRioSerial_OpensSendsAndCloses()
+        Dim serial As New WelteRio.Serial()
+        Using plain As New PtyPeer(), framed As New PtyPeer()
+            Assert.True(serial.Serial_Open(plain.Port, WelteRio.Serial.baudrate._9600, IO.Ports.Parity.None, WelteRio.Serial.databits._8, WelteRio.Serial.Stopbits.one, 500))
+            Assert.True(serial.ConnectionActive)
+            Assert.True(serial.Send("hello"))
+            Assert.True(serial.Send(New Byte() {1, 2, 255}))
+            Assert.True(WaitFor(Function() plain.Received().SequenceEqual(New Byte() {104, 101, 108, 108, 111, 1, 2, 255})))
+
+            Assert.True(serial.Serial_Open(framed.Port, WelteRio.Serial.baudrate._115200, IO.Ports.Parity.None, WelteRio.Serial.databits._8, WelteRio.Serial.Stopbits.one, 2, 3, 500))
+            Assert.True(serial.ConnectionActive)
+            Assert.True(serial.Send(New Byte() {2, 65, 66, 67, 3}))
+            Assert.True(WaitFor(Function() framed.Received().SequenceEqual(New Byte() {2, 65, 66, 67, 3})))
+
+            Assert.True(serial.Serial_Close())
+            Assert.False(serial.ConnectionActive)
+            Assert.False(serial.Send("late"))
+            Assert.False(serial.Send(New Byte() {1}))
+        End Using
+        Assert.False(serial.Serial_Open("/dev/no-such-port", WelteRio.Serial.baudrate._9600, IO.Ports.Parity.None, WelteRio.Serial.databits._8, WelteRio.Serial.Stopbits.one, 500))
+    End Sub
+
+    <Fact>
+    Public Sub CommunicationSerial_OpensSendsAndCloses()
+        Using peer As New PtyPeer()
+            Assert.True(CommSerial.Serial_Open(peer.Port, CommSerial.baudrate._9600, IO.Ports.Parity.None, CommSerial.databits._8, CommSerial.Stopbits.one, 500))
+            Assert.True(CommSerial.ConnectionActive)
+            Assert.True(CommSerial.Send("world"))
+            Assert.True(CommSerial.Send(New Byte() {9, 8}))
+            Assert.True(WaitFor(Function() peer.Received().SequenceEqual(New Byte() {119, 111, 114, 108, 100, 9, 8})))
+
+            Assert.True(CommSerial.Serial_Close())
+            Assert.False(CommSerial.ConnectionActive)
+            Assert.False(CommSerial.Send("late"))
+            Assert.False(CommSerial.Send(New Byte() {1}))
+        End Using
+    End Sub
+
+End Class
