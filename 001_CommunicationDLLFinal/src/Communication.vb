@@ -382,13 +382,8 @@ Public Class Communication
                                                 bytecopy.port = vEP.Port
                                                 bytecopy.Message = nettoList.ToArray
                                                 AddData(bytecopy)
-                                                ' AddData has already raised NewDataAvailable, so
-                                                ' handlers get two events per message and have to
-                                                ' cope with finding the queue empty.
-                                                RaiseEvent NewDataAvailable()
 
                                             End If
-                                            NCI.AwaitData()
 
                                         End If
                                     Else
@@ -591,7 +586,8 @@ Public Class Communication
                             For i As Integer = 0 To _LastReadLength - 1
                                 info._DataQueue.Enqueue(info._Buffer(i))
                             Next
-                            info.AwaitData()
+                            ' A read of 0 bytes means the peer closed; the monitor pass then drops the client.
+                            If info._LastReadLength > 0 Then info.AwaitData() Else info.Client.Close()
                         Else
                             Trace.WriteLine("info client close on read")
                             info.Client.Close()
@@ -664,15 +660,14 @@ Public Class Communication
 
 #Region "client connect"
             ''' <summary>
-            ''' Connect failures are handled inside ConnectionInfo's constructor with a message box,
-            ''' so this still returns True for them; _Stream is then Nothing, AwaitData does
-            ''' nothing, and ConnectionActive is the value to check.
+            ''' Connect failures are handled inside ConnectionInfo's constructor with a message box;
+            ''' _Stream is then Nothing, AwaitData does nothing, and this returns False.
             ''' </summary>
             Public Function Client_Connect(IP As IPAddress, port As Integer) As Boolean
                 Try
                     _Connection = New ConnectionInfo(IP, port, AddressOf InvokeAppendOutput)
                     _Connection.AwaitData()
-                    Return True
+                    Return _Connection.Stream IsNot Nothing
                 Catch
                     Return False
                 End Try
@@ -800,7 +795,8 @@ Public Class Communication
                                 Array.Copy(info._Buffer, data, info._LastReadLength)
                                 info._AppendMethod.Invoke(data)
                             End If
-                            info.AwaitData()
+                            ' A read of 0 bytes means the server closed the connection.
+                            If info._LastReadLength > 0 Then info.AwaitData() Else Ethernet.TCP_client._ConnectionActive = False
                         End If
                     Catch ex As Exception
                         ' Any read error clears the shared connection flag and stops the read

@@ -124,8 +124,9 @@ Public Class Ethernet
                         Next
 
 
-                        ' Begin reading the next batch of data (perpetuating the loop).
-                        state.AwaitData()
+                        ' Begin reading the next batch of data (perpetuating the loop), unless a
+                        ' read of 0 bytes tells that the client closed; the monitor pass then drops it.
+                        If state._LastReadLength > 0 Then state.AwaitData() Else state.Client.Close()
                     Else
                         ' An unreadable or missing stream closes the client; the monitor pass then
                         ' sees Connected as False and removes the entry.
@@ -505,8 +506,6 @@ Public Class Ethernet
 
                                         End If
 
-
-                                        info.AwaitData()
                                     End If
                                 Else
                                     closedConnections.Add(info)
@@ -899,8 +898,9 @@ Public Class Ethernet
                         End If
 
 
-                        ' Begin reading the next batch of data (perpetuating the loop).
-                        state.AwaitData()
+                        ' Begin reading the next batch of data (perpetuating the loop), unless a
+                        ' read of 0 bytes tells that the server closed the connection.
+                        If state._LastReadLength > 0 Then state.AwaitData() Else _ConnectionActive = False
                     End If
 
                 Catch ex As Exception
@@ -1142,22 +1142,16 @@ Public Class Ethernet
 
         ''' <summary>
         ''' The checksum is the XOR of every data byte, so {&amp;H10, &amp;H20, &amp;H01} gives
-        ''' &amp;H31. Input of two bytes or fewer returns 0 and is not XORed. This also writes the
-        ''' shared CRC field.
+        ''' &amp;H31. This also writes the shared CRC field.
         ''' </summary>
         Private Function Calc_CRC(ByVal Bytes() As Byte) As Byte
 
-            If Bytes.Length > 2 Then
+            CRC = 0
 
-                CRC = Bytes(0) Xor Bytes(1)
-
-                For i As Integer = 2 To Bytes.Length - 1
-                    CRC = CRC Xor Bytes(i)
-                Next
-                Return CRC
-
-            End If
-            Return 0
+            For i As Integer = 0 To Bytes.Length - 1
+                CRC = CRC Xor Bytes(i)
+            Next
+            Return CRC
 
         End Function
 

@@ -30,6 +30,18 @@ Public Class TcpTests
             Assert.True(WaitFor(Function() server.available > 0))
             Assert.Equal("hello", server.Readavailable_string())
 
+            Dim joined As New Dictionary(Of Integer, String)
+            Dim written = WritePieces(a, b)
+            Assert.True(WaitFor(Function()
+                                    While server.available > 0
+                                        Dim piece = server.Readavailable()
+                                        JoinPerSender(joined, piece.port, piece.Message)
+                                    End While
+                                    Return JoinedLength(joined) >= written(0).Length + written(1).Length
+                                End Function))
+            Assert.Equal(written(0), joined(LocalPort(a)))
+            Assert.Equal(written(1), joined(LocalPort(b)))
+
             server.Server_Send("to all")
             Assert.Equal("to all", ReceiveString(a))
             Assert.Equal("to all", ReceiveString(b))
@@ -40,13 +52,16 @@ Public Class TcpTests
             Threading.Thread.Sleep(200)
             Assert.Equal(0, a.Available + b.Available)
 
+            Dim changesBeforeClose = changes
+            b.Close()
+            Assert.True(WaitFor(Function() server.ActiveConnections = 1 AndAlso changes > changesBeforeClose))
+            Assert.Equal(LocalPort(a), Assert.Single(server.GetActiveClients).RemotePort)
+
             Assert.False(server.Server_start(47101, False))
             Assert.True(server.Server_stop())
             Assert.False(server.ConnectionActive)
             Assert.Empty(Receive(a))
-            Assert.Empty(Receive(b))
             Assert.True(WaitFor(Function() server.ActiveConnections = 0))
-            b.Close()
         End Using
     End Sub
 
@@ -71,6 +86,23 @@ Public Class TcpTests
                 Assert.Equal(LocalPort(b), message.port)
                 Assert.Equal(IPAddress.Loopback, message.ip)
 
+                ' A handler that reads once per event, as the library's callers do.
+                Dim joined As New Dictionary(Of Integer, String)
+                Dim emptyReads As Integer = 0
+                Dim reader As CommEthernet.TCP_server.NewDataAvailableEventHandler =
+                    Sub()
+                        Dim piece = CommEthernet.TCP_server.Readavailable()
+                        If piece.Message Is Nothing Then Threading.Interlocked.Increment(emptyReads) Else JoinPerSender(joined, piece.port, piece.Message)
+                    End Sub
+                AddHandler CommEthernet.TCP_server.NewDataAvailable, reader
+                Dim written = WritePieces(a, b)
+                Assert.True(WaitFor(Function() JoinedLength(joined) >= written(0).Length + written(1).Length))
+                Threading.Thread.Sleep(200)
+                RemoveHandler CommEthernet.TCP_server.NewDataAvailable, reader
+                Assert.Equal(written(0), joined(LocalPort(a)))
+                Assert.Equal(written(1), joined(LocalPort(b)))
+                Assert.Equal(0, emptyReads)
+
                 CommEthernet.TCP_server.Server_Send("to all")
                 Assert.Equal("to all", ReceiveString(a))
                 Assert.Equal("to all", ReceiveString(b))
@@ -79,13 +111,16 @@ Public Class TcpTests
                 Threading.Thread.Sleep(200)
                 Assert.Equal(0, b.Available)
 
+                Dim changesBeforeClose = changes
+                b.Close()
+                Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 1 AndAlso changes > changesBeforeClose))
+
                 Assert.False(CommEthernet.TCP_server.Server_start(47102, False))
                 Assert.True(CommEthernet.TCP_server.Server_stop())
                 Assert.False(CommEthernet.TCP_server.ConnectionActive)
                 Assert.Empty(Receive(a))
-                ' The monitor's last pass has closed and dropped both before the restart.
+                ' The monitor's last pass has closed and dropped it before the restart.
                 Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 0))
-                b.Close()
             End Using
 
             Assert.True(CommEthernet.TCP_server.Server_start(47103))
@@ -114,7 +149,9 @@ Public Class TcpTests
                 Assert.True(client.SendString(New Byte() {&H10, &H20, &H1}, WelteRio.Ethernet.TCP_client.FramingTypes.ColaB_Binairy))
                 Assert.Equal(New Byte() {2, 2, 2, 2, 0, 0, 0, 3, &H10, &H20, &H1, &H31}, Receive(peer))
                 Assert.True(client.SendString("AB", WelteRio.Ethernet.TCP_client.FramingTypes.ColaB_Binairy))
-                Assert.Equal(New Byte() {2, 2, 2, 2, 0, 0, 0, 2, &H41, &H42, 0}, Receive(peer))
+                Assert.Equal(New Byte() {2, 2, 2, 2, 0, 0, 0, 2, &H41, &H42, 3}, Receive(peer))
+                Assert.True(client.SendString(New Byte() {&H5A}, WelteRio.Ethernet.TCP_client.FramingTypes.ColaB_Binairy))
+                Assert.Equal(New Byte() {2, 2, 2, 2, 0, 0, 0, 1, &H5A, &H5A}, Receive(peer))
                 Assert.True(client.SendString("plain"))
                 Assert.Equal("plain", ReceiveString(peer))
 
@@ -124,6 +161,9 @@ Public Class TcpTests
                 Assert.True(client.Client_Disconnect())
                 Assert.False(client.ConnectionActive)
             End Using
+            Assert.True(client.Client_Connect(IPAddress.Loopback, 47104))
+            listener.AcceptTcpClient().Close()
+            Assert.True(WaitFor(Function() Not client.ConnectionActive))
         Finally
             listener.Stop()
         End Try
@@ -153,6 +193,9 @@ Public Class TcpTests
                 Assert.False(client.ConnectionActive)
                 Assert.Empty(Receive(peer))
             End Using
+            Assert.True(client.Client_Connect(IPAddress.Loopback, 47105))
+            listener.AcceptTcpClient().Close()
+            Assert.True(WaitFor(Function() Not client.ConnectionActive))
         Finally
             listener.Stop()
         End Try

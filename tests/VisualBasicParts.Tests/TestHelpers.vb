@@ -37,4 +37,37 @@ Friend Module TestHelpers
         Return CType(client.Client.LocalEndPoint, Net.IPEndPoint).Port
     End Function
 
+    ''' <summary>
+    ''' Writes 300 short pieces to each client in turn ("a100;", "b100;", "a101;"..., a letter per
+    ''' client), in bursts of ten with 20 ms between them so that the server's monitor passes see
+    ''' data many times, and gives back what each client wrote.
+    ''' </summary>
+    Public Function WritePieces(ParamArray clients() As Net.Sockets.TcpClient) As String()
+        Dim written(clients.Length - 1) As String
+        For i = 100 To 399
+            For c = 0 To clients.Length - 1
+                Dim piece = ChrW(AscW("a"c) + c) & i & ";"
+                clients(c).GetStream().Write(Text.Encoding.ASCII.GetBytes(piece), 0, piece.Length)
+                written(c) &= piece
+            Next
+            If i Mod 10 = 9 Then Threading.Thread.Sleep(20)
+        Next
+        Return written
+    End Function
+
+    ''' <summary>
+    ''' Appends a server message to what its sender's port has sent so far.
+    ''' </summary>
+    Public Sub JoinPerSender(joined As Dictionary(Of Integer, String), port As Integer, message As Byte())
+        SyncLock joined
+            joined(port) = If(joined.ContainsKey(port), joined(port), "") & Text.Encoding.ASCII.GetString(message)
+        End SyncLock
+    End Sub
+
+    Public Function JoinedLength(joined As Dictionary(Of Integer, String)) As Integer
+        SyncLock joined
+            Return joined.Values.Sum(Function(s) s.Length)
+        End SyncLock
+    End Function
+
 End Module
