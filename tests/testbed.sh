@@ -1,8 +1,8 @@
 #!/bin/bash
 # Test helper: a test network of the project's own, so that broadcast, ping and ARP never reach
 # this machine's network. Two network namespaces joined by a veth pair on a /24: "host", where
-# the given command runs, and "device", where the discovery device stand-in answers. IPv6 is
-# off in both (NICinfo takes an adapter's last address). Everything is removed again on exit.
+# the given command runs, and "device", where the discovery device stand-in answers. Each
+# adapter also holds its IPv6 link-local address. Everything is removed again on exit.
 # Usage (as root): tests/testbed.sh COMMAND...
 set -u
 HOST_IP=198.51.100.1 DEVICE_IP=198.51.100.2 UNUSED_IP=198.51.100.77
@@ -11,6 +11,7 @@ cd "$(dirname "$0")/.."
 
 cleanup() {
     ip netns pids device 2>/dev/null | xargs -r kill 2>/dev/null
+    ip netns pids host 2>/dev/null | xargs -r kill 2>/dev/null
     ip netns del host 2>/dev/null
     ip netns del device 2>/dev/null
 }
@@ -19,7 +20,6 @@ cleanup
 set -e
 for ns in host device; do
     ip netns add $ns
-    ip netns exec $ns sysctl -qw net.ipv6.conf.all.disable_ipv6=1 net.ipv6.conf.default.disable_ipv6=1
     ip -n $ns link set lo up
 done
 ip link add veth-host netns host type veth peer name veth-device netns device
@@ -36,4 +36,4 @@ for i in $(seq 50); do
     sleep 0.1
 done
 set +e
-TESTBED_DEVICE_IP=$DEVICE_IP TESTBED_UNUSED_IP=$UNUSED_IP ip netns exec host "$@"
+TESTBED_HOST_IP=$HOST_IP TESTBED_DEVICE_IP=$DEVICE_IP TESTBED_UNUSED_IP=$UNUSED_IP ip netns exec host "$@"

@@ -1040,14 +1040,14 @@ Public Class Communication
                         macstring = macstring.Substring(0, macstring.Length - 1)
                         .MACaddress = macstring
                         .NICtype = N.NetworkInterfaceType.ToString
-                        If ipproi.UnicastAddresses.Count > 0 Then
-                            ' The last unicast address is taken, and the mask loop below also ends
-                            ' on the last address, so IPaddress and SubnetMask come from the same
-                            ' entry.
-                            .IPaddress = N.GetIPProperties.UnicastAddresses(N.GetIPProperties.UnicastAddresses.Count - 1).Address.ToString()
+                        Dim ipv4 = ipproi.UnicastAddresses.Where(Function(u) u.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).ToList()
+                        If ipv4.Count > 0 Then
+                            ' The last IPv4 unicast address is taken, and the mask loop below also
+                            ' ends on it, so IPaddress and SubnetMask come from the same entry.
+                            .IPaddress = ipv4(ipv4.Count - 1).Address.ToString()
                         Else
-                            ' Without unicast addresses the mask loop does not run and SubnetMask
-                            ' keeps its default.
+                            ' Without IPv4 unicast addresses the mask loop does not run and
+                            ' SubnetMask keeps its default.
                             .IPaddress = "0.0.0.0"
                         End If
                         .DHCPenabled = BoolDHCP
@@ -1055,7 +1055,7 @@ Public Class Communication
                         ' Speed is in bits per second.
                         .AdapterSpeed = N.Speed
                         Dim v As Net.NetworkInformation.UnicastIPAddressInformation
-                        For Each v In N.GetIPProperties().UnicastAddresses
+                        For Each v In ipv4
 
 
                             If Not IsNothing(v.IPv4Mask) Then

@@ -1699,10 +1699,11 @@ Public Class Ethernet
 
                         .NICtype = netInterface.NetworkInterfaceType.ToString
 
-                        If ips.UnicastAddresses.Count > 0 Then
+                        Dim ipv4 = ips.UnicastAddresses.Where(Function(u) u.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).ToList()
+                        If ipv4.Count > 0 Then
 
-                            ' Only the last unicast address of the adapter is kept.
-                            .IPaddress = netInterface.GetIPProperties.UnicastAddresses(netInterface.GetIPProperties.UnicastAddresses.Count - 1).Address.ToString
+                            ' Only the last IPv4 unicast address of the adapter is kept.
+                            .IPaddress = ipv4(ipv4.Count - 1).Address.ToString
 
                         Else
                             .IPaddress = "0.0.0.0"
@@ -1712,9 +1713,9 @@ Public Class Ethernet
                         .AdapterActive = flg
                         .AdapterSpeed = netInterface.Speed
 
-                        ' Each pass overwrites SubnetMask, so the last unicast entry decides its
-                        ' value.
-                        For Each uipInformation As UnicastIPAddressInformation In netInterface.GetIPProperties.UnicastAddresses
+                        ' Each pass overwrites SubnetMask, so the last IPv4 unicast entry decides
+                        ' its value.
+                        For Each uipInformation As UnicastIPAddressInformation In ipv4
 
                             If Not IsNothing(uipInformation.IPv4Mask) Then
 

@@ -527,11 +527,6 @@ lBl_RestartUDP:
             End Get
         End Property
 
-        ''' <summary>
-        ''' AutoPopulate_NetWork_Completed is raised before _ThreadBusy is cleared, so a
-        ''' Completed handler that reads OnlineIPs or OfflineIPs still gets Nothing. Read them
-        ''' after the 100 percent status event instead.
-        ''' </summary>
         Private Sub WorkerThread()
             _AutoPopulate_NetWork_ProcentCompleted = 0
             RaiseEvent AutoPopulate_NetWork_Status_Changed(0)
@@ -564,12 +559,12 @@ lBl_RestartUDP:
             ret.Offline = IPpop.Offline
             ret.Online = ResolveIPs(IPpop.Online)
             _Netpopulation = ret
-            RaiseEvent AutoPopulate_NetWork_Completed()
 
             _ThreadBusy = False
             _AutoPopulate_NetWork_ProcentCompleted = 100
             AutoPopulate_NetWork_Status = "Done"
             RaiseEvent AutoPopulate_NetWork_Status_Changed(100)
+            RaiseEvent AutoPopulate_NetWork_Completed()
 
 
         End Sub
@@ -579,14 +574,14 @@ lBl_RestartUDP:
             Public Offline() As String
         End Class
         ''' <summary>
-        ''' This starts one thread per address, so a /24 gives 253 threads. Only the last thread
-        ''' is joined, for at most 500 ms. Pings still running when the arrays are taken are in
-        ''' neither list.
+        ''' This starts one thread per address, so a /24 gives 253 threads, and waits for all of
+        ''' them before the arrays are taken.
         ''' </summary>
         Private Shared Function Whos_Online(ByVal IPnumbers() As String) As IPpopulation
             OnlineIP = New ConcurrentQueue(Of String)
             OfflineIP = New ConcurrentQueue(Of String)
             Dim Tmp As System.Net.IPAddress = Nothing
+            Dim Pings As New List(Of Threading.Thread)
 
             For index As Integer = 0 To IPnumbers.Length - 1
                 ' Strings that are not valid addresses are skipped and appear in neither list.
@@ -594,11 +589,10 @@ lBl_RestartUDP:
                 If tr Then
                     Dim T As New Threading.Thread(AddressOf Ping)
                     T.Start(IPnumbers(index))
-                    If index = IPnumbers.Length - 1 Then
-                        T.Join(500)
-                    End If
+                    Pings.Add(T)
                 End If
             Next
+            Pings.ForEach(Sub(P) P.Join())
 
             Dim ret As New IPpopulation
             ret.Online = OnlineIP.ToArray

@@ -35,12 +35,8 @@ namespace VelveRia
             [DisplayName("Versionumber")]
             [Description("For detecting format changes by the version. Version is always 1 up to now")]
             public ushort _Versionnumber { get { return Versionnumber; } }
-            /// <summary>
-            /// This property reuses the DisplayName of _Versionnumber, so the grid shows two rows
-            /// with the same label under different categories.
-            /// </summary>
             [Category("Device Information")]
-            [DisplayName("Versionumber")]
+            [DisplayName("DeviceNumber")]
             [Description("Defined with SOPAS")]
             public ushort _Devicenumber { get { return DeviceNumber; } }
             [Category("Device Information")]

@@ -1,6 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
+using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using System.Threading;
@@ -137,6 +138,8 @@ namespace VelveRia.Tests
                 var device = categories["Device Information"].GridItems.Cast<GridItem>().Select(g => g.Label).ToList();
                 Assert.Contains("DeviceStatus", device);
             }
+            var labels = TypeDescriptor.GetProperties(scan).Cast<PropertyDescriptor>().Select(p => p.DisplayName);
+            Assert.Empty(labels.GroupBy(l => l).Where(g => g.Count() > 1).Select(g => g.Key));
         }
     }
 }

@@ -3,9 +3,10 @@ Imports Xunit
 Imports CommEthernet = Communication_DLL_Final.Communication.Ethernet
 
 ''' <summary>
-''' A test that broadcasts, pings or asks ARP: it runs only on the test network that
-''' tests/testbed.sh makes, which names its device address in TESTBED_DEVICE_IP, and is skipped
-''' elsewhere so that no such traffic reaches this machine's own network.
+''' A test that broadcasts, pings, asks ARP or reads the test network's adapter: it runs only on
+''' the test network that tests/testbed.sh makes, which names its addresses in TESTBED_HOST_IP and
+''' TESTBED_DEVICE_IP, and is skipped elsewhere so that no such traffic reaches this machine's own
+''' network.
 ''' </summary>
 Public Class TestbedFactAttribute
     Inherits FactAttribute
@@ -17,6 +18,7 @@ End Class
 
 Public Class NetworkTests
 
+    Private ReadOnly HostIP As String = Environment.GetEnvironmentVariable("TESTBED_HOST_IP")
     Private ReadOnly DeviceIP As String = Environment.GetEnvironmentVariable("TESTBED_DEVICE_IP")
     Private ReadOnly UnusedIP As String = Environment.GetEnvironmentVariable("TESTBED_UNUSED_IP")
     Private Shared ReadOnly Discover As Byte() = {&H10, 0, 0, 0, &HFF, &HFF, &HFF, &HFF, &HFF, &HFF, 1, 0, 0, 0, 0, 0}
@@ -61,18 +63,18 @@ Public Class NetworkTests
     <TestbedFact>
     Public Sub NetPopulation_FindsTheDeviceOnlineWithItsMac()
         Dim population As New WelteRio.NetTools.NetPopulation
-        Assert.True(WaitFor(Function() Not population.Busy, 30000))
+        Dim onCompleted As VelveRia.NORVATEC_NetTools.AutoNet = Nothing
+        AddHandler population.AutoPopulate_NetWork_Completed, Sub() onCompleted = population.Netpopulation
+        Assert.True(WaitFor(Function() onCompleted IsNot Nothing, 30000))
         Assert.Equal(100, population.PercentCompleted)
         Assert.Equal({DeviceIP}, population.OnlineIPs)
 
-        Dim result = population.Netpopulation
-        Dim online = Assert.Single(result.Online)
+        Dim online = Assert.Single(onCompleted.Online)
         Assert.Equal(DeviceIP, online.IPaddress)
         Assert.Equal("NORVATEC5A:17:01", online.MACaddress)
-        ' Pings still running when the lists are taken are in neither, as NetPopulation says.
-        Assert.DoesNotContain(DeviceIP, result.Offline)
-        Assert.InRange(result.Offline.Length, 0, 252)
-        Assert.All(result.Offline, Sub(ip) Assert.StartsWith(DeviceIP.Substring(0, DeviceIP.LastIndexOf(".") + 1), ip))
+        Dim subnet = DeviceIP.Substring(0, DeviceIP.LastIndexOf(".") + 1)
+        Dim others = Enumerable.Range(1, 254).Select(Function(n) subnet & n).Except({HostIP, DeviceIP})
+        Assert.Equal(others.OrderBy(Function(ip) ip), onCompleted.Offline.OrderBy(Function(ip) ip))
     End Sub
 
     <TestbedFact>

@@ -34,20 +34,35 @@ Public Class SubnetAndNicTests
 
     Private Shared ReadOnly MacPattern As String = "^([0-9A-F]{2}:){5}[0-9A-F]{2}$"
 
-    <Fact>
+    ''' <summary>
+    ''' The test network's host adapter holds its IPv4 address and, listed after it, an IPv6 one.
+    ''' </summary>
+    Private Shared Function HostAdapterName() As String
+        Dim host = Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().Single(Function(n) n.Name = "veth-host")
+        Assert.Contains(host.GetIPProperties().UnicastAddresses, Function(u) u.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetworkV6)
+        Return host.Description
+    End Function
+
+    <TestbedFact>
     Public Sub WelteRioNicInfo_ListsAdaptersWithoutLoopbackAddresses()
         Dim nics = WelteRio.Ethernet.NICinfo.GetNICs()
         Assert.Equal(Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().Select(Function(n) n.Description), nics.Select(Function(n) n.Adaptername))
         Assert.All(nics, Sub(n) Assert.Matches(MacPattern, n.MACaddress))
+        Dim host = nics.Single(Function(n) n.Adaptername = HostAdapterName())
+        Assert.Equal(Environment.GetEnvironmentVariable("TESTBED_HOST_IP"), host.IPaddress)
+        Assert.Equal("255.255.255.0", host.SubnetMask)
         Dim addresses = New WelteRio.Ethernet.NICinfo().GetAssignedIPAddresses()
         Assert.DoesNotContain(addresses, Function(a) IPAddress.IsLoopback(a))
     End Sub
 
-    <Fact>
+    <TestbedFact>
     Public Sub CommunicationNicInfo_ListsAdaptersWithoutLoopbackAddresses()
         Dim nics = CommEthernet.NICinfo.GetNICinfo()
         Assert.Equal(Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces().Select(Function(n) n.Description), nics.Select(Function(n) n.Adaptername))
         Assert.All(nics, Sub(n) Assert.Matches(MacPattern, n.MACaddress))
+        Dim host = nics.Single(Function(n) n.Adaptername = HostAdapterName())
+        Assert.Equal(Environment.GetEnvironmentVariable("TESTBED_HOST_IP"), host.IPaddress)
+        Assert.Equal("255.255.255.0", host.SubnetMask)
         Dim addresses = New CommEthernet.NICinfo().GetAssignedIPAddresses()
         Assert.DoesNotContain(addresses, Function(a) IPAddress.IsLoopback(a))
     End Sub
