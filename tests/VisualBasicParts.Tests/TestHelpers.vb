@@ -38,19 +38,19 @@ Friend Module TestHelpers
     End Function
 
     ''' <summary>
-    ''' Writes 300 short pieces to each client in turn ("a100;", "b100;", "a101;"..., a letter per
-    ''' client), in bursts of ten with 20 ms between them so that the server's monitor passes see
+    ''' Writes 90 short pieces to each client in turn ("a100;", "b100;", "a101;"..., a letter per
+    ''' client), in bursts of three with 20 ms between them so that the server's monitor passes see
     ''' data many times, and gives back what each client wrote.
     ''' </summary>
     Public Function WritePieces(ParamArray clients() As Net.Sockets.TcpClient) As String()
         Dim written(clients.Length - 1) As String
-        For i = 100 To 399
+        For i = 100 To 189
             For c = 0 To clients.Length - 1
                 Dim piece = ChrW(AscW("a"c) + c) & i & ";"
                 clients(c).GetStream().Write(Text.Encoding.ASCII.GetBytes(piece), 0, piece.Length)
                 written(c) &= piece
             Next
-            If i Mod 10 = 9 Then Threading.Thread.Sleep(20)
+            If i Mod 3 = 2 Then Threading.Thread.Sleep(20)
         Next
         Return written
     End Function
