@@ -13,7 +13,9 @@ Public Class TcpTests
         Assert.True(server.Server_start(47101))
         Assert.True(server.ConnectionActive)
         Using a As New TcpClient("127.0.0.1", 47101)
-            Assert.True(WaitFor(Function() server.ActiveConnections = 1))
+            Assert.True(WaitFor(Function() server.ActiveConnections = 1 AndAlso changes >= 1))
+            ' Each accept sets the count as it starts its update and raises the event as it ends it;
+            ' the second client connects after the first update, so that the two do not overlap.
             Dim b As New TcpClient("127.0.0.1", 47101)
             Assert.True(WaitFor(Function() server.ActiveConnections = 2))
             Assert.True(WaitFor(Function() changes >= 2))
@@ -73,7 +75,9 @@ Public Class TcpTests
         AddHandler CommEthernet.TCP_server.ActiveClientsChanged, handler
         Try
             Using a As New TcpClient("127.0.0.1", 47102)
-                Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 1))
+                Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 1 AndAlso changes >= 1))
+                ' Each accept sets the count as it starts its update and raises the event as it ends it;
+                ' the second client connects after the first update, so that the two do not overlap.
                 Dim b As New TcpClient("127.0.0.1", 47102)
                 Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 2))
                 Assert.True(WaitFor(Function() changes >= 2))
