@@ -174,8 +174,9 @@ Public Class Communication
 #Region "Start Method"
             ''' <summary>
             ''' Opens the listener on all interfaces. If a listener already exists, RebootServer
-            ''' True builds a new listener and monitor task over the existing connection list;
-            ''' RebootServer False returns False and changes nothing.
+            ''' True stops it and its monitor task, which closes their clients, and builds a new
+            ''' listener and monitor task over the same connection list; RebootServer False returns
+            ''' False and changes nothing.
             ''' </summary>
             Public Shared Function Server_start(Port As Integer, Optional ByVal RebootServer As Boolean = True) As Boolean
                 Try
@@ -183,12 +184,12 @@ Public Class Communication
                     If (_Listener Is Nothing) Then
                         _Listener = New TcpListener(IPAddress.Any, Port)
                         _Listener.Start()
-                        ListenForNewClient()
                         Try
                             Trace.WriteLine("test start initial loop")
                             ' The MonitorInfo given as task state is the object Server_stop,
                             ' Server_Send and the callbacks reach through
-                            ' _ConnectionMontior.AsyncState.
+                            ' _ConnectionMontior.AsyncState, so the task is made before the first
+                            ' accept starts.
                             _ConnectionMontior = New Task(AddressOf DoMonitorConnections, New MonitorInfo(_Listener, _Connections), TaskCreationOptions.LongRunning)
                             _ConnectionMontior.Start()
 
@@ -196,6 +197,7 @@ Public Class Communication
                             Trace.WriteLine(ex)
 
                         End Try
+                        ListenForNewClient()
 
                         ' Set even when the monitor task failed to start, since that failure is
                         ' only traced.
@@ -204,10 +206,15 @@ Public Class Communication
                     Else
                         If (RebootServer) Then
                             Try
+                                ' The running listener and monitor are stopped first, so the port
+                                ' is free again and the old monitor has closed its clients and
+                                ' ended before the new one starts.
+                                CType(_ConnectionMontior.AsyncState, MonitorInfo).Cancel = True
+                                _Listener.Stop()
+                                _ConnectionMontior.Wait()
                                 _Listener = Nothing
                                 _Listener = New TcpListener(IPAddress.Any, Port)
                                 _Listener.Start()
-                                ListenForNewClient()
                                 Try
                                     Trace.WriteLine("test rebootserver loop")
                                     _ConnectionMontior = New Task(AddressOf DoMonitorConnections, New MonitorInfo(_Listener, _Connections), TaskCreationOptions.LongRunning)
@@ -217,14 +224,17 @@ Public Class Communication
                                     Trace.WriteLine(ex)
 
                                 End Try
+                                ListenForNewClient()
 
+                                _ServerActive = True
                                 Return True
 
                             Catch
 
                                 ' Any failure on the reboot path, including a taken port, lands
                                 ' here, so the outer SocketException message box is not shown;
-                                ' _ServerActive is not touched on this path.
+                                ' the old server is stopped by then.
+                                _ServerActive = False
                                 Return False
                             End Try
 
@@ -287,11 +297,14 @@ Public Class Communication
                     Dim data As Byte() = System.Text.Encoding.ASCII.GetBytes(message)
                     Dim NFO As MonitorInfo = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
-                    For Each C In NFO.Connections
-                        If C.Client.Connected = True Then
-                            C.Client.GetStream.Write(data, 0, data.Length)
-                        End If
-                    Next
+                    ' The list is locked, since the accept callback and the monitor task change it.
+                    SyncLock NFO.Connections
+                        For Each C In NFO.Connections
+                            If C.Client.Connected = True Then
+                                C.Client.GetStream.Write(data, 0, data.Length)
+                            End If
+                        Next
+                    End SyncLock
 
                 Else
 
@@ -302,12 +315,14 @@ Public Class Communication
                     ' used as the index into Connections; the two line up only while no connection
                     ' was added or removed since the last UpdateActiveConnections. Before the
                     ' first update the array is Nothing and nothing is sent.
-                    Dim num As Integer = If(ActiveClientArray Is Nothing, -1, Array.IndexOf(ActiveClientArray, Cl))
-                    If num <= NFO.Connections.Count - 1 And num > -1 Then
-                        If NFO.Connections(num).Client.Connected = True Then
-                            NFO.Connections(num).Client.GetStream.Write(data, 0, data.Length)
+                    SyncLock NFO.Connections
+                        Dim num As Integer = If(ActiveClientArray Is Nothing, -1, Array.IndexOf(ActiveClientArray, Cl))
+                        If num <= NFO.Connections.Count - 1 And num > -1 Then
+                            If NFO.Connections(num).Client.Connected = True Then
+                                NFO.Connections(num).Client.GetStream.Write(data, 0, data.Length)
+                            End If
                         End If
-                    End If
+                    End SyncLock
                 End If
             End Sub
 
@@ -320,16 +335,18 @@ Public Class Communication
             End Sub
             Private Shared Sub DoAcceptClient(result As IAsyncResult)
                 Dim NMI As MonitorInfo = CType(_ConnectionMontior.AsyncState, MonitorInfo)
-                ' MonitorInfo.Listener is only set in its constructor, so Cancel is what ends the
-                ' accept chain after Server_stop.
-                If NMI.Listener Is Nothing OrElse NMI.Cancel Then
+                ' Cancel ends the accept chain after Server_stop; the accept of a listener that was
+                ' stopped before a restart finds another listener in MonitorInfo and ends too.
+                If NMI.Listener IsNot CType(result.AsyncState, ConnectionInfo).Listener OrElse NMI.Cancel Then
                     Exit Sub ' Server stop was called probably
                 End If
 
                 Dim NCI As ConnectionInfo = CType(result.AsyncState, ConnectionInfo)
                 NCI.AcceptClient(result)
                 ' Added only once its Client is set, since the monitor pass reads it at once.
-                NMI.Connections.Add(NCI)
+                SyncLock NMI.Connections
+                    NMI.Connections.Add(NCI)
+                End SyncLock
                 ' Accepting is re-armed straight away so the next client can connect while this
                 ' one is set up.
                 ListenForNewClient()
@@ -357,8 +374,14 @@ Public Class Communication
 
                         Try
                             Dim ClearList As New List(Of ConnectionInfo)
+                            ' A copy taken under the lock is walked, so the accept callback can add
+                            ' meanwhile and no lock is held while NewDataAvailable is raised.
+                            Dim Snapshot As ConnectionInfo()
+                            SyncLock NMI.Connections
+                                Snapshot = NMI.Connections.ToArray()
+                            End SyncLock
 
-                            For Each NCI As ConnectionInfo In NMI.Connections
+                            For Each NCI As ConnectionInfo In Snapshot
                                 Try
                                     Dim remoteEP As IPEndPoint = CType(NCI.Client.Client.RemoteEndPoint, IPEndPoint)
 
@@ -371,9 +394,11 @@ Public Class Communication
                                             ' ClientMessage, so a message can hold part of what
                                             ' the peer sent or several of its writes together; any
                                             ' framing is up to the reader.
-                                            While (NCI.DataQueue.Count > 0)
-                                                nettoList.Add(NCI.DataQueue.Dequeue())
-                                            End While
+                                            SyncLock NCI.DataQueue
+                                                While (NCI.DataQueue.Count > 0)
+                                                    nettoList.Add(NCI.DataQueue.Dequeue())
+                                                End While
+                                            End SyncLock
                                             Dim vEP As IPEndPoint = CType(NCI.Client.Client.RemoteEndPoint, IPEndPoint)
                                             Dim bytecopy As New ClientMessage
 
@@ -396,14 +421,14 @@ Public Class Communication
                                 End Try
                             Next
 
-                            ' Dead connections are removed after the For Each, since removing from
-                            ' NMI.Connections while enumerating it would throw
-                            ' InvalidOperationException.
+                            ' Dead connections are removed after the For Each, under the lock.
                             If ClearList.Count > 0 Then
-                                While (ClearList.Count > 0)
-                                    NMI.Connections.Remove(ClearList(0))
-                                    ClearList.RemoveAt(0)
-                                End While
+                                SyncLock NMI.Connections
+                                    While (ClearList.Count > 0)
+                                        NMI.Connections.Remove(ClearList(0))
+                                        ClearList.RemoveAt(0)
+                                    End While
+                                End SyncLock
                                 UpdateActiveConnections()
                             End If
 
@@ -415,12 +440,14 @@ Public Class Communication
                         End Try
                     Loop Until NMI.Cancel
 
-                    For Each NCI In NMI.Connections
-                        NCI.Client.Close()
-                        Trace.WriteLine("CLient close")
-                    Next NCI
+                    SyncLock NMI.Connections
+                        For Each NCI In NMI.Connections
+                            NCI.Client.Close()
+                            Trace.WriteLine("CLient close")
+                        Next NCI
 
-                    NMI.Connections.Clear()
+                        NMI.Connections.Clear()
+                    End SyncLock
                     UpdateActiveConnections()
                 Catch ex As Exception
                     Trace.WriteLine(ex)
@@ -435,55 +462,59 @@ Public Class Communication
                 Dim NFO As MonitorInfo = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
 
-                ' ToList iterates a copy, so Remove on NFO.Connections inside the loop is allowed.
-                ' NFO.Connections is the same list object as _Connections, handed to MonitorInfo
-                ' in Server_start.
-                For Each NCI As ConnectionInfo In NFO.Connections.ToList()
-                    Try
-                        Dim sock As Socket = NCI.Client.Client
-                        Dim blockingState = sock.Blocking
-
+                ' The accept callback and the monitor task both run this, so the list is locked
+                ' until the array is set, and the event is raised after the lock.
+                SyncLock NFO.Connections
+                    ' ToList iterates a copy, so Remove on NFO.Connections inside the loop is allowed.
+                    ' NFO.Connections is the same list object as _Connections, handed to MonitorInfo
+                    ' in Server_start.
+                    For Each NCI As ConnectionInfo In NFO.Connections.ToList()
                         Try
-                            Dim tmp As Byte() = New Byte(0) {}
+                            Dim sock As Socket = NCI.Client.Client
+                            Dim blockingState = sock.Blocking
 
-                            ' A zero-byte send in non-blocking mode tests the socket without
-                            ' sending data; only the would-block error counts as still connected.
-                            ' Blocking is restored in Finally whatever happens.
-                            sock.Blocking = False
-                            sock.Send(tmp, 0, SocketFlags.None)
-                        Catch e As SocketException
-                            ' 10035 == WSAEWOULDBLOCK
-                            If Not e.NativeErrorCode.Equals(10035) Then
-                                Trace.WriteLine("Disconnected: error code: " & e.NativeErrorCode)
+                            Try
+                                Dim tmp As Byte() = New Byte(0) {}
+
+                                ' A zero-byte send in non-blocking mode tests the socket without
+                                ' sending data; only the would-block error counts as still connected.
+                                ' Blocking is restored in Finally whatever happens.
+                                sock.Blocking = False
+                                sock.Send(tmp, 0, SocketFlags.None)
+                            Catch e As SocketException
+                                ' 10035 == WSAEWOULDBLOCK
+                                If Not e.NativeErrorCode.Equals(10035) Then
+                                    Trace.WriteLine("Disconnected: error code: " & e.NativeErrorCode)
+                                    NFO.Connections.Remove(NCI)
+                                End If
+                            Finally
+                                sock.Blocking = blockingState
+                            End Try
+                            If NCI.Client.Connected Then
+                                Dim remoteEP As IPEndPoint = CType(NCI.Client.Client.RemoteEndPoint, IPEndPoint)
+                                CL.IPadd = remoteEP.Address
+                                CL.RemotePort = remoteEP.Port
+                                ActiveClients.Add(CL)
+                                Trace.WriteLine("Current active client :" & remoteEP.Address.ToString & ":" & remoteEP.Port.ToString)
+                            Else
                                 NFO.Connections.Remove(NCI)
                             End If
-                        Finally
-                            sock.Blocking = blockingState
-                        End Try
-                        If NCI.Client.Connected Then
-                            Dim remoteEP As IPEndPoint = CType(NCI.Client.Client.RemoteEndPoint, IPEndPoint)
-                            CL.IPadd = remoteEP.Address
-                            CL.RemotePort = remoteEP.Port
-                            ActiveClients.Add(CL)
-                            Trace.WriteLine("Current active client :" & remoteEP.Address.ToString & ":" & remoteEP.Port.ToString)
-                        Else
+
+
+                        Catch ex As Exception
+                            Trace.WriteLine(ex)
                             NFO.Connections.Remove(NCI)
-                        End If
+                        End Try
 
+                    Next
 
-                    Catch ex As Exception
-                        Trace.WriteLine(ex)
-                        NFO.Connections.Remove(NCI)
-                    End Try
-
-                Next
-
-                ' Ends as the number of sockets that passed the probe, replacing the raw list
-                ' count set at the top.
-                _ActiveConnections = ActiveClients.Count
-                ' A new array is assigned each time, so an array obtained earlier from
-                ' GetActiveClients stays an unchanged snapshot.
-                ActiveClientArray = ActiveClients.ToArray
+                    ' Ends as the number of sockets that passed the probe, replacing the raw list
+                    ' count set at the top.
+                    _ActiveConnections = ActiveClients.Count
+                    ' A new array is assigned each time, so an array obtained earlier from
+                    ' GetActiveClients stays an unchanged snapshot.
+                    ActiveClientArray = ActiveClients.ToArray
+                End SyncLock
                 ' Raised from the accept callback or the monitor task, not from the UI thread;
                 ' Windows Forms handlers have to marshal with Invoke.
                 RaiseEvent ActiveClientsChanged()
@@ -583,9 +614,12 @@ Public Class Communication
                                 Trace.WriteLine("in stream buffer" & info._LastReadLength & " Bytes")
 
                             End If
-                            For i As Integer = 0 To _LastReadLength - 1
-                                info._DataQueue.Enqueue(info._Buffer(i))
-                            Next
+                            ' The monitor task takes from the same queue, so both lock it.
+                            SyncLock info._DataQueue
+                                For i As Integer = 0 To _LastReadLength - 1
+                                    info._DataQueue.Enqueue(info._Buffer(i))
+                                Next
+                            End SyncLock
                             ' A read of 0 bytes means the peer closed; the monitor pass then drops the client.
                             If info._LastReadLength > 0 Then info.AwaitData() Else info.Client.Close()
                         Else
@@ -665,6 +699,8 @@ Public Class Communication
             ''' </summary>
             Public Function Client_Connect(IP As IPAddress, port As Integer) As Boolean
                 Try
+                    ' A connection still open from an earlier call is closed first.
+                    If _Connection IsNot Nothing Then Client_Disconnect()
                     _Connection = New ConnectionInfo(IP, port, AddressOf InvokeAppendOutput)
                     _Connection.AwaitData()
                     Return _Connection.Stream IsNot Nothing
@@ -865,10 +901,9 @@ Public Class Communication
                     Ethernet.Recieve = Destinationport
 
                 End If
-                ' Set before the socket is built, so it stays True even when InitializeEP returns
-                ' False.
-                _udp_started = True
-                Return InitializeEP()
+                ' True only when the socket was built.
+                _udp_started = InitializeEP()
+                Return _udp_started
             End Function
 
             Public Function UDP_Close()
@@ -1161,6 +1196,7 @@ Public Class Communication
         Public Shared Function Serial_Open(comport As String, Baudr As baudrate, parity As System.IO.Ports.Parity, databits As databits, stopbits As Stopbits, timeout As Integer) As Boolean
             UseHeaderbytes = False
             If Not SP Is Nothing Then SP.Close()
+            _SerialStarted = False
             ' An empty or Nothing comport falls back to COM1. The constructor is outside the Try,
             ' so a rejected setting such as Stopbits.none, which SerialPort does not accept,
             ' throws to the caller instead of showing a message box.
@@ -1170,8 +1206,6 @@ Public Class Communication
                 SP.Open()
             Catch ex As Exception
                 Windows.Forms.MessageBox.Show(ex.Message)
-                ' On failure _SerialStarted keeps its previous value here, while the framed
-                ' overload clears it first.
                 Return False
             End Try
             ' The handler is attached only after a successful Open.

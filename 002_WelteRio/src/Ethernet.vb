@@ -118,10 +118,12 @@ Public Class Ethernet
                         End If
 
                         ' Me and state are the same object, because AwaitData passes Me as the
-                        ' async state.
-                        For i As Integer = 0 To _LastReadLength - 1
-                            state._DataQueue.Enqueue(state._Buffer(i))
-                        Next
+                        ' async state. The monitor task takes from the same queue, so both lock it.
+                        SyncLock state._DataQueue
+                            For i As Integer = 0 To _LastReadLength - 1
+                                state._DataQueue.Enqueue(state._Buffer(i))
+                            Next
+                        End SyncLock
 
 
                         ' Begin reading the next batch of data (perpetuating the loop), unless a
@@ -253,7 +255,6 @@ Public Class Ethernet
                 If _Listener Is Nothing Then ' initial call -> start a new server
                     _Listener = New TcpListener(IPAddress.Any, Port)
                     _Listener.Start()
-                    ListenForNewClient()
 
 
                     Try
@@ -271,6 +272,7 @@ Public Class Ethernet
                     Catch ex As Exception
                         Trace.WriteLine(ex)
                     End Try
+                    ListenForNewClient()
                     _ServerActive = True
 
                     Return True
@@ -278,10 +280,14 @@ Public Class Ethernet
                 ElseIf RebootServer Then
                     'Server already started -> try to catch off guard allocatins and start server again
                     Try
+                        ' Stop the running listener and monitor first, so the port is free again
+                        ' and the old monitor has closed its clients and ended.
+                        CType(_ConnectionMontior.AsyncState, MonitorInfo).Cancel = True
+                        _Listener.Stop()
+                        _ConnectionMontior.Wait()
                         _Listener = Nothing
                         _Listener = New TcpListener(IPAddress.Any, Port)
                         _Listener.Start()
-                        ListenForNewClient()
 
 
                         Try
@@ -295,8 +301,12 @@ Public Class Ethernet
                         Catch ex As Exception
                             Trace.WriteLine(ex)
                         End Try
+                        ListenForNewClient()
+                        _ServerActive = True
                         Return True
                     Catch
+                        ' The old server is stopped by then.
+                        _ServerActive = False
                         Return False
                     End Try
 
@@ -350,14 +360,17 @@ Public Class Ethernet
 
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
-                For Each info In m.Connections
+                ' The list is locked, since the accept callback and the monitor task change it.
+                SyncLock m.Connections
+                    For Each info In m.Connections
 
-                    If info.Client.Connected Then
-                        ' There is no Try here, so a failed Write reaches the caller and the other
-                        ' clients in the loop do not get the message.
-                        info.Client.GetStream().Write(data, 0, data.Length)
-                    End If
-                Next
+                        If info.Client.Connected Then
+                            ' There is no Try here, so a failed Write reaches the caller and the other
+                            ' clients in the loop do not get the message.
+                            info.Client.GetStream().Write(data, 0, data.Length)
+                        End If
+                    Next
+                End SyncLock
 
             Else
                 Dim data = System.Text.Encoding.ASCII.GetBytes(message)
@@ -365,12 +378,14 @@ Public Class Ethernet
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
                 ' The index into the active client list chooses the connection at the same
                 ' position in Connections, so both lists have to stay in the same order.
-                Dim id As Integer = _ActiveClients.IndexOf(Cl)
-                If id <= m.Connections.Count - 1 And id > -1 Then
-                    If m.Connections.Item(id).Client.Connected Then
-                        m.Connections.Item(id).Client.GetStream().Write(data, 0, data.Length)
+                SyncLock m.Connections
+                    Dim id As Integer = _ActiveClients.IndexOf(Cl)
+                    If id <= m.Connections.Count - 1 And id > -1 Then
+                        If m.Connections.Item(id).Client.Connected Then
+                            m.Connections.Item(id).Client.GetStream().Write(data, 0, data.Length)
+                        End If
                     End If
-                End If
+                End SyncLock
 
             End If
 
@@ -383,22 +398,26 @@ Public Class Ethernet
             If Cl.RemotePort = Nothing Then ' no connection info given -> send to all
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
-                For Each info In m.Connections
+                SyncLock m.Connections
+                    For Each info In m.Connections
 
-                    If info.Client.Connected Then
-                        info.Client.GetStream().Write(message, 0, message.Length)
-                    End If
-                Next
+                        If info.Client.Connected Then
+                            info.Client.GetStream().Write(message, 0, message.Length)
+                        End If
+                    Next
+                End SyncLock
 
             Else
 
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
-                Dim id As Integer = _ActiveClients.IndexOf(Cl)
-                If id <= m.Connections.Count - 1 And id > -1 Then
-                    If m.Connections.Item(id).Client.Connected Then
-                        m.Connections.Item(id).Client.GetStream().Write(message, 0, message.Length)
+                SyncLock m.Connections
+                    Dim id As Integer = _ActiveClients.IndexOf(Cl)
+                    If id <= m.Connections.Count - 1 And id > -1 Then
+                        If m.Connections.Item(id).Client.Connected Then
+                            m.Connections.Item(id).Client.GetStream().Write(message, 0, message.Length)
+                        End If
                     End If
-                End If
+                End SyncLock
 
             End If
 
@@ -418,9 +437,10 @@ Public Class Ethernet
             ' Get the list of open connections.
             Dim monitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
 
-            ' Cancel is checked before EndAcceptTcpClient, because after Server_stop that call
+            ' Cancel, and the listener of this accept, are checked before EndAcceptTcpClient,
+            ' because after Server_stop, or for a listener stopped before a restart, that call
             ' would throw on the stopped listener.
-            If monitorInfo.Listener Is Nothing OrElse monitorInfo.Cancel Then
+            If monitorInfo.Listener IsNot DirectCast(result.AsyncState, ConnectionInfo).Listener OrElse monitorInfo.Cancel Then
                 ' The monitor was cancelled. Do not handle new client connections.
                 Return
             End If
@@ -432,7 +452,9 @@ Public Class Ethernet
             connectionInfo.AcceptClient(result)
 
             ' Add the connection to the list of open connections, now that its Client is set.
-            monitorInfo.Connections.Add(connectionInfo)
+            SyncLock monitorInfo.Connections
+                monitorInfo.Connections.Add(connectionInfo)
+            End SyncLock
 
             ' Listen for the next client.
             ListenForNewClient()
@@ -471,8 +493,14 @@ Public Class Ethernet
 
                     Try
                         Dim closedConnections = New List(Of ConnectionInfo)
+                        ' Walk a copy taken under the lock, so the accept callback can add
+                        ' meanwhile and no lock is held while NewDataAvailable is raised.
+                        Dim snapshot As ConnectionInfo()
+                        SyncLock monitorInfo.Connections
+                            snapshot = monitorInfo.Connections.ToArray()
+                        End SyncLock
 
-                        For Each info In monitorInfo.Connections
+                        For Each info In snapshot
 
                             Try
                                 Dim clientinfo As IPEndPoint
@@ -487,9 +515,11 @@ Public Class Ethernet
                                         ' from the client or only part of one; message boundaries
                                         ' from the stream are not kept.
                                         Dim test As New List(Of Byte)
-                                        Do While info.DataQueue.Count > 0
-                                            test.Add(info.DataQueue.Dequeue)
-                                        Loop
+                                        SyncLock info.DataQueue
+                                            Do While info.DataQueue.Count > 0
+                                                test.Add(info.DataQueue.Dequeue)
+                                            Loop
+                                        End SyncLock
 
                                         Dim cltemp As IPEndPoint
                                         cltemp = CType(info.Client.Client.RemoteEndPoint, IPEndPoint)
@@ -523,10 +553,12 @@ Public Class Ethernet
                             ' Remove connections so that we stop listening for data on them.
 
 
-                            While (closedConnections.Count() > 0)
-                                monitorInfo.Connections.Remove(closedConnections(0))
-                                closedConnections.RemoveAt(0)
-                            End While
+                            SyncLock monitorInfo.Connections
+                                While (closedConnections.Count() > 0)
+                                    monitorInfo.Connections.Remove(closedConnections(0))
+                                    closedConnections.RemoveAt(0)
+                                End While
+                            End SyncLock
 
                             UpdateActiveConnections()
 
@@ -540,11 +572,13 @@ Public Class Ethernet
                     End Try
                 Loop Until monitorInfo.Cancel = True
 
-                For Each cltx In monitorInfo.Connections
-                    cltx.Client.Close()
-                    Trace.WriteLine("CLient close")
-                Next
-                monitorInfo.Connections.Clear()
+                SyncLock monitorInfo.Connections
+                    For Each cltx In monitorInfo.Connections
+                        cltx.Client.Close()
+                        Trace.WriteLine("CLient close")
+                    Next
+                    monitorInfo.Connections.Clear()
+                End SyncLock
                 UpdateActiveConnections()
             Catch ex As Exception
                 Trace.WriteLine(ex)
@@ -562,63 +596,67 @@ Public Class Ethernet
             Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
 
-            ' The loop walks a copy, because entries are removed from m.Connections inside it and
-            ' changing a list while enumerating it directly throws.
-            For Each Pr In m.Connections.ToArray()
+            ' The accept callback and the monitor task both run this, so the list is locked until
+            ' the client array is set, and the event is raised after the lock.
+            SyncLock m.Connections
+                ' The loop walks a copy, because entries are removed from m.Connections inside it and
+                ' changing a list while enumerating it directly throws.
+                For Each Pr In m.Connections.ToArray()
 
-                Try
-                    ' Check whether the client has silently disconnected.
-                    ' A manual check is first performed to see whether the connection is in
-                    ' a bad state; if so, an exception is thrown and the connection is removed.
-
-                    Dim socket = Pr.Client.Client
-                    Dim blocking = socket.Blocking
                     Try
-                        Dim tmp() As Byte = New Byte() {0}
-                        socket.Blocking = False
-                        ' A zero-byte send on a non-blocking socket is a probe. WSAEWOULDBLOCK
-                        ' means the socket is still usable, and any other error means the peer is
-                        ' gone, so the connection is dropped.
-                        socket.Send(tmp, 0, SocketFlags.None)
-                    Catch ex As SocketException
-                        ' 10035 == WSAEWOULDBLOCK
-                        If Not ex.NativeErrorCode.Equals(10035) Then
-                            Trace.WriteLine("Disconnected: error code: " & ex.NativeErrorCode)
+                        ' Check whether the client has silently disconnected.
+                        ' A manual check is first performed to see whether the connection is in
+                        ' a bad state; if so, an exception is thrown and the connection is removed.
+
+                        Dim socket = Pr.Client.Client
+                        Dim blocking = socket.Blocking
+                        Try
+                            Dim tmp() As Byte = New Byte() {0}
+                            socket.Blocking = False
+                            ' A zero-byte send on a non-blocking socket is a probe. WSAEWOULDBLOCK
+                            ' means the socket is still usable, and any other error means the peer is
+                            ' gone, so the connection is dropped.
+                            socket.Send(tmp, 0, SocketFlags.None)
+                        Catch ex As SocketException
+                            ' 10035 == WSAEWOULDBLOCK
+                            If Not ex.NativeErrorCode.Equals(10035) Then
+                                Trace.WriteLine("Disconnected: error code: " & ex.NativeErrorCode)
+                                m.Connections.Remove(Pr)
+                            End If
+                        Finally
+                            ' The probe switches the socket to non-blocking, so the original mode is
+                            ' put back in every case, or later blocking writes from Server_Send would
+                            ' behave differently.
+                            socket.Blocking = blocking
+                        End Try
+
+                        If Pr.Client.Connected Then
+
+
+                            Dim clientinfo As IPEndPoint
+                            clientinfo = CType(Pr.Client.Client.RemoteEndPoint, IPEndPoint)
+                            tempcl.IPadd = clientinfo.Address
+                            tempcl.RemotePort = clientinfo.Port
+                            ' ConnectedClient is a structure, so Add stores a copy and reusing tempcl
+                            ' on the next pass does not change entries already in the list.
+                            ActiveClientList.Add(tempcl)
+
+                            Trace.WriteLine("Current active client :" & clientinfo.Address.ToString & ":" & clientinfo.Port.ToString)
+                        Else
                             m.Connections.Remove(Pr)
                         End If
-                    Finally
-                        ' The probe switches the socket to non-blocking, so the original mode is
-                        ' put back in every case, or later blocking writes from Server_Send would
-                        ' behave differently.
-                        socket.Blocking = blocking
-                    End Try
-
-                    If Pr.Client.Connected Then
-
-
-                        Dim clientinfo As IPEndPoint
-                        clientinfo = CType(Pr.Client.Client.RemoteEndPoint, IPEndPoint)
-                        tempcl.IPadd = clientinfo.Address
-                        tempcl.RemotePort = clientinfo.Port
-                        ' ConnectedClient is a structure, so Add stores a copy and reusing tempcl
-                        ' on the next pass does not change entries already in the list.
-                        ActiveClientList.Add(tempcl)
-
-                        Trace.WriteLine("Current active client :" & clientinfo.Address.ToString & ":" & clientinfo.Port.ToString)
-                    Else
+                    Catch ex As Exception
+                        Trace.WriteLine(ex)
                         m.Connections.Remove(Pr)
-                    End If
-                Catch ex As Exception
-                    Trace.WriteLine(ex)
-                    m.Connections.Remove(Pr)
-                End Try
-            Next
+                    End Try
+                Next
 
-            ' This is set twice: first to the raw list count and then to the number of clients
-            ' that passed the check, which is the value callers see after the event.
-            _ActiveConnections = ActiveClientList.Count
-            ActiveClientArray = ActiveClientList.ToArray
-            _ActiveClients = ActiveClientList
+                ' This is set twice: first to the raw list count and then to the number of clients
+                ' that passed the check, which is the value callers see after the event.
+                _ActiveConnections = ActiveClientList.Count
+                ActiveClientArray = ActiveClientList.ToArray
+                _ActiveClients = ActiveClientList
+            End SyncLock
 
             RaiseEvent ActiveClientsChanged()
 
@@ -719,6 +757,8 @@ Public Class Ethernet
         Public Function Client_Connect(ByVal IP As System.Net.IPAddress, ByVal port As Integer) As Boolean
 
             Try
+                ' A connection still open from an earlier call is closed first.
+                If _Connection IsNot Nothing Then Client_Disconnect()
 
                 ' The device must answer ping first; a device that blocks ICMP echo gets False
                 ' even when its TCP port is open.
@@ -751,6 +791,7 @@ Public Class Ethernet
 
 
             Try
+                If _Connection IsNot Nothing Then Client_Disconnect()
                 Dim TList As IPAddress = Nothing
                 IPAddress.TryParse(IP, TList)
                 P = New System.Net.NetworkInformation.Ping
@@ -943,6 +984,8 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    ' Nothing was sent.
+                    Return False
                 End If
                 Return True
             Catch
@@ -990,6 +1033,8 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    ' Nothing was sent.
+                    Return False
                 End If
                 Return True
             Catch
@@ -1019,6 +1064,8 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    ' Nothing was sent.
+                    Return False
                 End If
                 Return True
 
@@ -1068,6 +1115,8 @@ Public Class Ethernet
                     If _Connection.Client.Connected = False Then
                         _ConnectionActive = False
                     End If
+                    ' Nothing was sent.
+                    Return False
                 End If
                 Return True
 
@@ -1305,6 +1354,7 @@ Public Class Ethernet
         Public Function Client_Disconnect() As Boolean
 
             Client.Disconnect(False)
+            Client.Close()
             Return True
         End Function
 
@@ -1362,13 +1412,16 @@ Public Class Ethernet
                 Dim read As Integer = tempsocket.EndReceive(ar)
                 If read > 0 Then
                     state.sb.Append(System.Text.Encoding.ASCII.GetString(state.buffer, 0, read))
-                    tempsocket.BeginReceive(state.buffer, 0, StateObject.BufferSize, SocketFlags.None, New AsyncCallback(AddressOf Me.ReceiveCallback), state)
 
                     ReDim DataBuff(read - 1)
 
                     Array.Copy(state.buffer, DataBuff, read)
 
                     AddData(DataBuff)
+
+                    ' The next receive is posted once the data is handed on, since it reuses the
+                    ' buffer and DataBuff.
+                    tempsocket.BeginReceive(state.buffer, 0, StateObject.BufferSize, SocketFlags.None, New AsyncCallback(AddressOf Me.ReceiveCallback), state)
 
                 Else
                     ' A zero-byte receive means the peer closed the connection; the text collected so

@@ -43,6 +43,8 @@ Public Class TcpTests
                                 End Function))
             Assert.Equal(written(0), joined(LocalPort(a)))
             Assert.Equal(written(1), joined(LocalPort(b)))
+            ' The read callback fills the client's queue while the monitor takes from it.
+            Assert.True(BulkArrivesWhole(a, Function() server.Readavailable().Message))
 
             server.Server_Send("to all")
             Assert.Equal("to all", ReceiveString(a))
@@ -60,9 +62,16 @@ Public Class TcpTests
             Assert.Equal(LocalPort(a), Assert.Single(server.GetActiveClients).RemotePort)
 
             Assert.False(server.Server_start(47101, False))
-            Assert.True(server.Server_stop())
-            Assert.False(server.ConnectionActive)
+            ' Started again, the server stops the running listener and monitor, which close their
+            ' clients, and listens anew on the port.
+            Assert.True(server.Server_start(47101))
             Assert.Empty(Receive(a))
+            Using c As New TcpClient("127.0.0.1", 47101)
+                Assert.True(WaitFor(Function() server.ActiveConnections = 1))
+                Assert.True(server.Server_stop())
+                Assert.False(server.ConnectionActive)
+                Assert.Empty(Receive(c))
+            End Using
             Assert.True(WaitFor(Function() server.ActiveConnections = 0))
         End Using
     End Sub
@@ -106,6 +115,8 @@ Public Class TcpTests
                 Assert.Equal(written(0), joined(LocalPort(a)))
                 Assert.Equal(written(1), joined(LocalPort(b)))
                 Assert.Equal(0, emptyReads)
+                ' The read callback fills the client's queue while the monitor takes from it.
+                Assert.True(BulkArrivesWhole(a, Function() CommEthernet.TCP_server.Readavailable().Message))
 
                 CommEthernet.TCP_server.Server_Send("to all")
                 Assert.Equal("to all", ReceiveString(a))
@@ -120,9 +131,16 @@ Public Class TcpTests
                 Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 1 AndAlso changes > changesBeforeClose))
 
                 Assert.False(CommEthernet.TCP_server.Server_start(47102, False))
-                Assert.True(CommEthernet.TCP_server.Server_stop())
-                Assert.False(CommEthernet.TCP_server.ConnectionActive)
+                ' Started again, the server stops the running listener and monitor, which close
+                ' their clients, and listens anew on the port.
+                Assert.True(CommEthernet.TCP_server.Server_start(47102))
                 Assert.Empty(Receive(a))
+                Using c As New TcpClient("127.0.0.1", 47102)
+                    Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 1))
+                    Assert.True(CommEthernet.TCP_server.Server_stop())
+                    Assert.False(CommEthernet.TCP_server.ConnectionActive)
+                    Assert.Empty(Receive(c))
+                End Using
                 ' The monitor's last pass has closed and dropped it before the restart.
                 Assert.True(WaitFor(Function() CommEthernet.TCP_server.ActiveConnections = 0))
             End Using
@@ -174,6 +192,11 @@ Public Class TcpTests
 
         Assert.False(client.Client_Connect(IPAddress.Loopback, 47104))
         Assert.False(client.ConnectionActive)
+        ' Without a connection nothing is sent, and each form says so.
+        Assert.False(client.SendString("lost"))
+        Assert.False(client.SendString("lost", WelteRio.Ethernet.TCP_client.FramingTypes.Stx_Etx))
+        Assert.False(client.SendString(New Byte() {1}))
+        Assert.False(client.SendString(New Byte() {1}, WelteRio.Ethernet.TCP_client.FramingTypes.ColaB_Binairy))
         Assert.False(client.Client_Connect("127.0.0.1", 47104))
         Assert.False(client.ConnectionActive)
         Assert.False(client.Client_Connect(CStr(Nothing), 47104))
@@ -222,6 +245,8 @@ Public Class TcpTests
                 peer.GetStream().Write(Text.Encoding.ASCII.GetBytes("pong"), 0, 4)
                 Assert.True(WaitFor(Function() client.Available > 0))
                 Assert.Equal("pong", client.Readavailable_string())
+                ' Each receive is copied before the next one reuses the buffer.
+                Assert.True(BulkArrivesWhole(peer, AddressOf client.Readavailable))
 
                 Assert.True(client.Client_Disconnect())
                 Threading.Thread.Sleep(500)

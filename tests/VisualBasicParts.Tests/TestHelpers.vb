@@ -56,6 +56,27 @@ Friend Module TestHelpers
     End Function
 
     ''' <summary>
+    ''' Writes four megabytes of text to the client in 700-byte writes and tells whether the same
+    ''' bytes come out of read, called until it gives Nothing, within five seconds.
+    ''' </summary>
+    Public Function BulkArrivesWhole(client As Net.Sockets.TcpClient, read As Func(Of Byte())) As Boolean
+        Dim bytes = Text.Encoding.ASCII.GetBytes(String.Concat(Enumerable.Range(0, 800000).Select(Function(i) i.ToString("x5"))))
+        For offset = 0 To bytes.Length - 1 Step 700
+            client.GetStream().Write(bytes, offset, Math.Min(700, bytes.Length - offset))
+        Next
+        Dim received As New IO.MemoryStream
+        WaitFor(Function()
+                    Dim message = read()
+                    While message IsNot Nothing
+                        received.Write(message, 0, message.Length)
+                        message = read()
+                    End While
+                    Return received.Length >= bytes.Length
+                End Function)
+        Return received.ToArray().SequenceEqual(bytes)
+    End Function
+
+    ''' <summary>
     ''' Appends a server message to what its sender's port has sent so far.
     ''' </summary>
     Public Sub JoinPerSender(joined As Dictionary(Of Integer, String), port As Integer, message As Byte())
