@@ -1307,21 +1307,30 @@ Public Class Communication
 
                 Else
 
-                    ' Bytes before the first header byte are dropped. Example with header 02: 41
-                    ' 02 42 43 becomes 02 42 43. If no header byte is in the batch, everything is
-                    ' dropped and the message is the header byte alone. Later header bytes stay
-                    ' inside the message.
+                    ' Bytes before the first header byte are dropped. Example with header 02 and
+                    ' end byte 03: 41 02 42 43 03 becomes 02 42 43 03. If no header byte is in the
+                    ' batch, everything is dropped and there is no message. Later header bytes
+                    ' stay inside the message.
+                    Dim Found As Boolean = False
                     While SP.BytesToRead > 0
                         If SP.ReadByte = HeaderBytes Then
+                            Found = True
                             Exit While
                         End If
                     End While
 
-                    Datareceived.Enqueue(HeaderBytes)
+                    If Found Then
+                        Datareceived.Enqueue(HeaderBytes)
 
-                    While SP.BytesToRead > 0
-                        Datareceived.Enqueue(CByte(SP.ReadByte))
-                    End While
+                        ' The message is read up to its end byte (NewLine, from ReadTo); ReadByte
+                        ' waits up to the read timeout for bytes still on their way, so a message
+                        ' that arrives in pieces stays whole.
+                        Dim Received As Byte
+                        Do
+                            Received = CByte(SP.ReadByte)
+                            Datareceived.Enqueue(Received)
+                        Loop Until Received = AscW(SP.NewLine)
+                    End If
 
                 End If
 
@@ -1480,6 +1489,14 @@ Public Class Communication
 
                 MyUsbDevice = LibUsbDotNet.UsbDevice.OpenUsbDevice(MyUsbFinder)
 
+                ' A whole (libusb-win32) device needs its configuration set and interface 0
+                ' claimed before its endpoints transfer; USB_Disconnect releases it again.
+                Dim wholeUsbDevice As IUsbDevice = TryCast(MyUsbDevice, IUsbDevice)
+                If Not ReferenceEquals(wholeUsbDevice, Nothing) Then
+                    wholeUsbDevice.SetConfiguration(1)
+                    wholeUsbDevice.ClaimInterface(0)
+                End If
+
                 ' Writes go to endpoint 02 and reads come from endpoint 01.
                 writer = MyUsbDevice.OpenEndpointWriter(LibUsbDotNet.Main.WriteEndpointID.Ep02)
                 reader = MyUsbDevice.OpenEndpointReader(LibUsbDotNet.Main.ReadEndpointID.Ep01)
@@ -1512,8 +1529,10 @@ Public Class Communication
                         wholeUsbDevice.ReleaseInterface(0)
                     End If
 
-                    ' The writer is disposed before the device closes, and UsbDevice.Exit runs
-                    ' last, after Close.
+                    ' The reader's thread and handler end, the writer is disposed before the
+                    ' device closes, and UsbDevice.Exit runs last, after Close.
+                    reader.DataReceivedEnabled = False
+                    RemoveHandler reader.DataReceived, AddressOf USB.OnRxEndPointData
                     writer.Dispose()
 
                     MyUsbDevice.Close()

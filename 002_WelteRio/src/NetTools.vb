@@ -12,23 +12,23 @@ Public Class NetTools
 
     Public Shared Function Resolve_IP2MAC(ByVal address As IPAddress) As String
         _address = address
-        Dim intAddress As UInteger = CType(BitConverter.ToUInt32(_address.GetAddressBytes, 0), UInteger)
+        ' The argument is read, not the shared field, which another thread may have set meanwhile.
+        Dim intAddress As UInteger = CType(BitConverter.ToUInt32(address.GetAddressBytes, 0), UInteger)
         ' SendARP fills at most six bytes and writes the actual length back into MacAddrLen.
         Dim macAddr As Byte() = New Byte(5) {}
         Dim MacAddrLen As Integer = CInt(macAddr.Length)
         Dim intReturn As Integer = CInt(NativeMethods.IPHelper.SendARP(intAddress, 0, macAddr, MacAddrLen))
         If intReturn = NativeMethods.IPHelper.NO_ERROR Then
-            ' Both branches return the buffer text, so a failed lookup still gives a string,
-            ' never Nothing. PhysicalAddress.ToString gives twelve hex digits with no
-            ' separators.
+            ' PhysicalAddress.ToString gives twelve hex digits with no separators.
             Return (New PhysicalAddress(macAddr)).ToString()
         Else
-            Return (New PhysicalAddress(macAddr)).ToString()
+            ' A failed lookup gives Nothing.
+            Return Nothing
         End If
     End Function
 
     Public Shared Function Resolve_IP2MAC(ByVal address As String) As String
-        Return Resolve_IP2MAC(IPAddress.Parse(address)).ToString()
+        Return Resolve_IP2MAC(IPAddress.Parse(address))
     End Function
 
 
@@ -437,6 +437,7 @@ lBl_RestartUDP:
                 UDPsocket.Send_BroadcastMessage(tmpbyte)
                 UDPsocket.UDP_Close()
             Catch
+                UDPsocket.UDP_Close()
                 Return False
             End Try
 
@@ -603,14 +604,21 @@ lBl_RestartUDP:
 
         Private Shared Sub Ping(ByVal IP As String)
 
-            Dim pingSender As New System.Net.NetworkInformation.Ping
-            Dim reply As PingReply = pingSender.Send(IP, 100)
+            ' An error, rather than a status, counts as offline too: it would end the process on
+            ' this worker thread.
+            Try
+                Using pingSender As New System.Net.NetworkInformation.Ping
+                    Dim reply As PingReply = pingSender.Send(IP, 100)
 
-            If reply.Status = IPStatus.Success Then
-                OnlineIP.Enqueue(IP)
-            Else
+                    If reply.Status = IPStatus.Success Then
+                        OnlineIP.Enqueue(IP)
+                    Else
+                        OfflineIP.Enqueue(IP)
+                    End If
+                End Using
+            Catch
                 OfflineIP.Enqueue(IP)
-            End If
+            End Try
 
         End Sub
 
@@ -624,7 +632,7 @@ lBl_RestartUDP:
             End If
 
             For Each NIC As Ethernet.NICinfo In EthernetAdapters
-                If Not IsNothing(NIC) And NIC.AdapterActive = True Then
+                If Not IsNothing(NIC) AndAlso NIC.AdapterActive = True Then
                     If NIC.SubnetMask <> "0.0.0.0" And Not IsNothing(NIC.SubnetMask) Then
                         If NIC.IPaddress <> "0.0.0.0" And Not IsNothing(NIC.IPaddress) Then
 
@@ -732,7 +740,7 @@ lBl_RestartUDP:
             For index As Integer = 0 To IPnumbers.Length - 1
 
 
-                Dim mac As String = Resolve_IP2MAC(IPnumbers(index)).ToString
+                Dim mac As String = Resolve_IP2MAC(IPnumbers(index))
                 If Not IsNothing(mac) Then
                     ' This relies on the twelve-digit form from Resolve_IP2MAC. For example,
                     ' "A1B2C3D4E5F6" becomes "A1:B2:C3:D4:E5:F6".

@@ -87,6 +87,7 @@ Public Class Serial
         If SP IsNot Nothing Then
             SP.Close()
         End If
+        _SerialStarted = 0
         SP = New System.IO.Ports.SerialPort(comport, Baudr, parity, databits, stopbits)
 
         Try
@@ -168,18 +169,24 @@ Public Class Serial
                     Thread.Sleep(20)       '1 character time .. total waitingtime = characters within a message
                 Loop While SP.BytesToRead > 0
             Else
-                ' Bytes before the start byte are discarded. AndAlso keeps ReadByte from being
-                ' called on an empty buffer.
-                While SP.BytesToRead > 0 AndAlso SP.ReadByte <> HeaderBytes
+                ' Bytes before the start byte are discarded.
+                Dim Start As Integer = -1
+                While SP.BytesToRead > 0 AndAlso Start <> HeaderBytes
+                    Start = SP.ReadByte
                 End While
-                ' The loop above consumed the start byte, so it is put back at the front of the
-                ' packet.
-                CB.Enqueue(HeaderBytes)
-                ' Only bytes already buffered are taken, with no wait. Later bytes trigger another
-                ' event, which again skips to the start byte.
-                While (SP.BytesToRead > 0)
-                    CB.Enqueue(SP.ReadByte)
-                End While
+                ' Without a start byte there is no packet. The loop above consumed the start byte,
+                ' so it is put back at the front of the packet.
+                If Start = HeaderBytes Then
+                    CB.Enqueue(HeaderBytes)
+                    ' The packet is read up to its end byte (NewLine, from ReadTo); ReadByte waits
+                    ' up to the read timeout for bytes still on their way, so a packet that
+                    ' arrives in pieces stays whole.
+                    Dim Received As Integer
+                    Do
+                        Received = SP.ReadByte
+                        CB.Enqueue(Received)
+                    Loop Until Received = AscW(SP.NewLine)
+                End If
             End If
 
             If CB.Count > 0 Then AddData(CB.ToArray)    'Add a complete package 

@@ -81,6 +81,14 @@ Public Class USB
             MyUsbFinder = New UsbDeviceFinder(CInt("&h" & Dev.Vendor_ID), CInt("&h" & Dev.Product_ID))
             MyUsbDevice = UsbDevice.OpenUsbDevice(MyUsbFinder)
 
+            ' A whole (libusb-win32) device needs its configuration set and interface 0 claimed
+            ' before its endpoints transfer; USB_Disconnect releases the interface again.
+            Dim wholeUsbDevice As IUsbDevice = TryCast(MyUsbDevice, IUsbDevice)
+            If Not wholeUsbDevice Is Nothing Then
+                wholeUsbDevice.SetConfiguration(1)
+                wholeUsbDevice.ClaimInterface(0)
+            End If
+
             'Seteup writer
             writer = MyUsbDevice.OpenEndpointWriter(WriteEndpointID.Ep02)
 
@@ -118,6 +126,9 @@ Public Class USB
                     wholeUsbDevice.ReleaseInterface(0)
                 End If
 
+                ' The reader's thread and handler end with the device.
+                reader.DataReceivedEnabled = False
+                RemoveHandler reader.DataReceived, AddressOf OnRxEndPointData
                 writer.Dispose()
                 MyUsbDevice.Close()
             End If

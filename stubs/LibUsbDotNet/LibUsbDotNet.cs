@@ -1,6 +1,7 @@
 // Stand-in for the LibUsbDotNet library, which NuGet does not serve. It holds only the members
 // that the two USB classes call, and one plain stand-in device: a "TiM" with vendor id 0ABC and
-// product id 1234 that sends back on endpoint 01 each block written to endpoint 02.
+// product id 1234 that sends back on endpoint 01 each block written to endpoint 02. Like a whole
+// device, it transfers only while its interface 0 is claimed.
 using System;
 using System.Collections.Concurrent;
 using System.Threading;
@@ -10,6 +11,8 @@ namespace LibUsbDotNet
 {
     public interface IUsbDevice
     {
+        bool SetConfiguration(byte config);
+        bool ClaimInterface(int interfaceID);
         bool ReleaseInterface(int interfaceID);
     }
 
@@ -41,6 +44,7 @@ namespace LibUsbDotNet
         internal const int ProductID = 0x1234;
         internal readonly BlockingCollection<byte[]> Loop = new BlockingCollection<byte[]>();
         private bool _open = true;
+        internal bool Claimed;
 
         public override bool IsOpen { get { return _open; } }
 
@@ -50,7 +54,19 @@ namespace LibUsbDotNet
             return true;
         }
 
-        public bool ReleaseInterface(int interfaceID) { return _open; }
+        public bool SetConfiguration(byte config) { return _open && config == 1; }
+
+        public bool ClaimInterface(int interfaceID)
+        {
+            Claimed = _open && interfaceID == 0;
+            return Claimed;
+        }
+
+        public bool ReleaseInterface(int interfaceID)
+        {
+            Claimed = false;
+            return _open;
+        }
 
         public override UsbEndpointWriter OpenEndpointWriter(WriteEndpointID writeEndpointID)
         {
@@ -73,9 +89,9 @@ namespace LibUsbDotNet
         public ErrorCode Write(byte[] buffer, int timeout, out int transferLength)
         {
             transferLength = 0;
-            if (_disposed || !_device.IsOpen)
+            if (_disposed || !_device.IsOpen || !_device.Claimed)
             {
-                UsbDevice.LastErrorString = "Write on a closed device";
+                UsbDevice.LastErrorString = _disposed || !_device.IsOpen ? "Write on a closed device" : "Interface 0 not claimed";
                 return ErrorCode.IoEndpointClosed;
             }
             _device.Loop.Add((byte[])buffer.Clone());

@@ -78,10 +78,10 @@ Public Class NetworkTests
     End Sub
 
     <TestbedFact>
-    Public Sub ResolveIP2MAC_GivesTheDeviceMacAndZerosForNobody()
+    Public Sub ResolveIP2MAC_GivesTheDeviceMacAndNothingForNobody()
         Assert.Equal("0006775A1701", WelteRio.NetTools.Resolve_IP2MAC(DeviceIP))
         Assert.Equal("0006775A1701", WelteRio.NetTools.Resolve_IP2MAC(IPAddress.Parse(DeviceIP)))
-        Assert.Equal("000000000000", WelteRio.NetTools.Resolve_IP2MAC(UnusedIP))
+        Assert.Null(WelteRio.NetTools.Resolve_IP2MAC(UnusedIP))
     End Sub
 
     <TestbedFact>
