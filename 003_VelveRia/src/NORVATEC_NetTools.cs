@@ -87,11 +87,6 @@ namespace VelveRia
                 Reply = 0x02
             }
 
-            /// <summary>
-            /// AsynchronousTransferMode2 and SerialLine both have the value 19. Converting 19 back
-            /// to this enum, or calling ToString on it, can give either name, so compare against
-            /// the number and not the name.
-            /// </summary>
             public enum _HType : int
             {
                 Ethernet10Mb = 1, //Ethernet (10Mb)
@@ -105,7 +100,7 @@ namespace VelveRia
                 HDLC = 17, //HDLC (Highspeed Data Link Control)
                 FibreChannel = 18, //Fibre_Channel
                 AsynchronousTransferMode2 = 19, //ATM (Asynchronous Transmission Mode)
-                SerialLine = 19 //Serial Line
+                SerialLine = 20 //Serial Line
             }
             /// <summary>
             /// The value 0x0080 is the broadcast bit as it sits in the low byte of a little-endian

@@ -76,7 +76,7 @@ namespace VelveRia
                 HDLC = 0x11,
                 FibreChannel = 0x12,
                 AsynchronousTransferMode2 = 0x13,
-                SerialLine = 0x13
+                SerialLine = 0x14
             }
 
             /// <summary>
