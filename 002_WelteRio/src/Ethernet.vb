@@ -1297,7 +1297,8 @@ Public Class Ethernet
 
             Try
 
-
+                ' A socket still open from an earlier call is closed first.
+                If Client IsNot Nothing Then Client.Close()
                 Client = New System.Net.Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Stream, Sockets.ProtocolType.Tcp)
 
                 Dim remoteEndpoint As New System.Net.IPEndPoint(IPaddress, Port)
@@ -1326,6 +1327,7 @@ Public Class Ethernet
 
             Try
 
+                If Client IsNot Nothing Then Client.Close()
                 Client = New System.Net.Sockets.Socket(Sockets.AddressFamily.InterNetwork, Sockets.SocketType.Stream, Sockets.ProtocolType.Tcp)
 
                 Dim remoteEndpoint As New System.Net.IPEndPoint(System.Net.IPAddress.Parse(IPaddress), Port)
@@ -1516,8 +1518,9 @@ Public Class Ethernet
                 Ethernet.Recieve = Destinationport
             End If
 
-            _udp_started = True
-            Return InitializeEP()
+            ' True only when the socket was built.
+            _udp_started = InitializeEP()
+            Return _udp_started
         End Function
 
         Public Function UDP_Close()
