@@ -297,14 +297,17 @@ Public Class Communication
                     Dim data As Byte() = System.Text.Encoding.ASCII.GetBytes(message)
                     Dim NFO As MonitorInfo = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
-                    ' The list is locked, since the accept callback and the monitor task change it.
+                    ' A copy taken under the lock is walked, since the accept callback and the
+                    ' monitor task change the list, and no lock is held while writing.
+                    Dim Snapshot As ConnectionInfo()
                     SyncLock NFO.Connections
-                        For Each C In NFO.Connections
-                            If C.Client.Connected = True Then
-                                C.Client.GetStream.Write(data, 0, data.Length)
-                            End If
-                        Next
+                        Snapshot = NFO.Connections.ToArray()
                     End SyncLock
+                    For Each C In Snapshot
+                        If C.Client.Connected = True Then
+                            C.Client.GetStream.Write(data, 0, data.Length)
+                        End If
+                    Next
 
                 Else
 
@@ -314,15 +317,19 @@ Public Class Communication
                     ' The position of Cl in ActiveClientArray, matched by address and port, is
                     ' used as the index into Connections; the two line up only while no connection
                     ' was added or removed since the last UpdateActiveConnections. Before the
-                    ' first update the array is Nothing and nothing is sent.
+                    ' first update the array is Nothing and nothing is sent. Both are read together
+                    ' under the lock.
+                    Dim Snapshot As ConnectionInfo()
+                    Dim num As Integer
                     SyncLock NFO.Connections
-                        Dim num As Integer = If(ActiveClientArray Is Nothing, -1, Array.IndexOf(ActiveClientArray, Cl))
-                        If num <= NFO.Connections.Count - 1 And num > -1 Then
-                            If NFO.Connections(num).Client.Connected = True Then
-                                NFO.Connections(num).Client.GetStream.Write(data, 0, data.Length)
-                            End If
-                        End If
+                        Snapshot = NFO.Connections.ToArray()
+                        num = If(ActiveClientArray Is Nothing, -1, Array.IndexOf(ActiveClientArray, Cl))
                     End SyncLock
+                    If num <= Snapshot.Length - 1 And num > -1 Then
+                        If Snapshot(num).Client.Connected = True Then
+                            Snapshot(num).Client.GetStream.Write(data, 0, data.Length)
+                        End If
+                    End If
                 End If
             End Sub
 

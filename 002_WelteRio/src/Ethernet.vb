@@ -360,32 +360,38 @@ Public Class Ethernet
 
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
-                ' The list is locked, since the accept callback and the monitor task change it.
+                ' A copy taken under the lock is walked, since the accept callback and the monitor
+                ' task change the list, and no lock is held while writing.
+                Dim connections As ConnectionInfo()
                 SyncLock m.Connections
-                    For Each info In m.Connections
-
-                        If info.Client.Connected Then
-                            ' There is no Try here, so a failed Write reaches the caller and the other
-                            ' clients in the loop do not get the message.
-                            info.Client.GetStream().Write(data, 0, data.Length)
-                        End If
-                    Next
+                    connections = m.Connections.ToArray()
                 End SyncLock
+                For Each info In connections
+
+                    If info.Client.Connected Then
+                        ' There is no Try here, so a failed Write reaches the caller and the other
+                        ' clients in the loop do not get the message.
+                        info.Client.GetStream().Write(data, 0, data.Length)
+                    End If
+                Next
 
             Else
                 Dim data = System.Text.Encoding.ASCII.GetBytes(message)
 
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
                 ' The index into the active client list chooses the connection at the same
-                ' position in Connections, so both lists have to stay in the same order.
+                ' position in Connections, so both lists are read together under the lock.
+                Dim connections As ConnectionInfo()
+                Dim id As Integer
                 SyncLock m.Connections
-                    Dim id As Integer = _ActiveClients.IndexOf(Cl)
-                    If id <= m.Connections.Count - 1 And id > -1 Then
-                        If m.Connections.Item(id).Client.Connected Then
-                            m.Connections.Item(id).Client.GetStream().Write(data, 0, data.Length)
-                        End If
-                    End If
+                    connections = m.Connections.ToArray()
+                    id = _ActiveClients.IndexOf(Cl)
                 End SyncLock
+                If id <= connections.Length - 1 And id > -1 Then
+                    If connections(id).Client.Connected Then
+                        connections(id).Client.GetStream().Write(data, 0, data.Length)
+                    End If
+                End If
 
             End If
 
@@ -398,26 +404,31 @@ Public Class Ethernet
             If Cl.RemotePort = Nothing Then ' no connection info given -> send to all
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
+                Dim connections As ConnectionInfo()
                 SyncLock m.Connections
-                    For Each info In m.Connections
-
-                        If info.Client.Connected Then
-                            info.Client.GetStream().Write(message, 0, message.Length)
-                        End If
-                    Next
+                    connections = m.Connections.ToArray()
                 End SyncLock
+                For Each info In connections
+
+                    If info.Client.Connected Then
+                        info.Client.GetStream().Write(message, 0, message.Length)
+                    End If
+                Next
 
             Else
 
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
+                Dim connections As ConnectionInfo()
+                Dim id As Integer
                 SyncLock m.Connections
-                    Dim id As Integer = _ActiveClients.IndexOf(Cl)
-                    If id <= m.Connections.Count - 1 And id > -1 Then
-                        If m.Connections.Item(id).Client.Connected Then
-                            m.Connections.Item(id).Client.GetStream().Write(message, 0, message.Length)
-                        End If
-                    End If
+                    connections = m.Connections.ToArray()
+                    id = _ActiveClients.IndexOf(Cl)
                 End SyncLock
+                If id <= connections.Length - 1 And id > -1 Then
+                    If connections(id).Client.Connected Then
+                        connections(id).Client.GetStream().Write(message, 0, message.Length)
+                    End If
+                End If
 
             End If
 
@@ -495,12 +506,12 @@ Public Class Ethernet
                         Dim closedConnections = New List(Of ConnectionInfo)
                         ' Walk a copy taken under the lock, so the accept callback can add
                         ' meanwhile and no lock is held while NewDataAvailable is raised.
-                        Dim snapshot As ConnectionInfo()
+                        Dim connections As ConnectionInfo()
                         SyncLock monitorInfo.Connections
-                            snapshot = monitorInfo.Connections.ToArray()
+                            connections = monitorInfo.Connections.ToArray()
                         End SyncLock
 
-                        For Each info In snapshot
+                        For Each info In connections
 
                             Try
                                 Dim clientinfo As IPEndPoint
