@@ -27,11 +27,10 @@ Public Class Communication
         Shared UDPlistener As System.Net.Sockets.UdpClient
         Shared state As Ethernet.UDP.UdpState
         ''' <summary>
-        ''' Send is the local port the UDP socket binds to and Recieve the port broadcasts are sent
-        ''' to; UDP_open overwrites both.
+        ''' UDP_open overwrites both ports.
         ''' </summary>
-        Shared Send As Integer = &H77FE
-        Shared Recieve As Integer = &H77FF
+        Shared LocalPort As Integer = &H77FE
+        Shared DestinationPort As Integer = &H77FF
 #End Region
 
 #Region "Helper methods"
@@ -45,19 +44,19 @@ Public Class Communication
             ' GetAddressBytes gives network byte order and ToUInt32 reads it in machine order; all
             ' four values go through the same conversion, so the masked comparison still matches
             ' byte for byte.
-            Dim IPww As Long = BitConverter.ToUInt32(HostIP.GetAddressBytes(), 0)
+            Dim HostIPValue As Long = BitConverter.ToUInt32(HostIP.GetAddressBytes(), 0)
             Dim HostSN As System.Net.IPAddress = System.Net.IPAddress.Parse(SubnetHost)
-            Dim SNwww As Long = BitConverter.ToUInt32(HostSN.GetAddressBytes(), 0)
+            Dim HostSNValue As Long = BitConverter.ToUInt32(HostSN.GetAddressBytes(), 0)
             Dim GuestIP As System.Net.IPAddress = System.Net.IPAddress.Parse(IPGuest)
-            Dim IP2 As Long = BitConverter.ToUInt32(GuestIP.GetAddressBytes(), 0)
+            Dim GuestIPValue As Long = BitConverter.ToUInt32(GuestIP.GetAddressBytes(), 0)
             Dim GuestSN As System.Net.IPAddress = System.Net.IPAddress.Parse(SubnetGuest)
-            Dim SN2 As Long = BitConverter.ToUInt32(GuestSN.GetAddressBytes(), 0)
+            Dim GuestSNValue As Long = BitConverter.ToUInt32(GuestSN.GetAddressBytes(), 0)
 
             Dim SNHostAddress As Long = BitConverter.ToUInt32(HostIP.GetAddressBytes(), 0)
 
-            Dim network As Long = (SNwww Or SN2)
+            Dim network As Long = (HostSNValue Or GuestSNValue)
 
-            If ((network And IP2) = (network And IPww)) Then
+            If ((network And GuestIPValue) = (network And HostIPValue)) Then
                 Return True
             End If
             Return False
@@ -396,24 +395,24 @@ Public Class Communication
                                         If NCI.DataQueue.Count > 0 Then
                                             Trace.WriteLine("Current Client at: " & remoteEP.Address.ToString & ":" & remoteEP.Port.ToString)
                                             Trace.WriteLine("In buffer" & NCI.DataQueue.Count & " Bytes")
-                                            Dim nettoList As New List(Of Byte)
+                                            Dim receivedBytes As New List(Of Byte)
                                             ' All bytes queued since the last pass become one
                                             ' ClientMessage, so a message can hold part of what
                                             ' the peer sent or several of its writes together; any
                                             ' framing is up to the reader.
                                             SyncLock NCI.DataQueue
                                                 While (NCI.DataQueue.Count > 0)
-                                                    nettoList.Add(NCI.DataQueue.Dequeue())
+                                                    receivedBytes.Add(NCI.DataQueue.Dequeue())
                                                 End While
                                             End SyncLock
                                             Dim vEP As IPEndPoint = CType(NCI.Client.Client.RemoteEndPoint, IPEndPoint)
-                                            Dim bytecopy As New ClientMessage
+                                            Dim clientMessage As New ClientMessage
 
-                                            If nettoList.Count > 0 Then
-                                                bytecopy.ip = vEP.Address
-                                                bytecopy.port = vEP.Port
-                                                bytecopy.Message = nettoList.ToArray
-                                                AddData(bytecopy)
+                                            If receivedBytes.Count > 0 Then
+                                                clientMessage.ip = vEP.Address
+                                                clientMessage.port = vEP.Port
+                                                clientMessage.Message = receivedBytes.ToArray
+                                                AddData(clientMessage)
 
                                             End If
 
@@ -902,10 +901,9 @@ Public Class Communication
                 RaiseEvent NewDataAvailable()
             End Sub
             Public Function UDP_open(Destinationport As Integer, Localport As Integer) As Boolean
-                ' Localport is stored in Send and Destinationport in Recieve.
-                If (Ethernet.Recieve <> Destinationport) Or (Ethernet.Send <> Localport) Then
-                    Ethernet.Send = Localport
-                    Ethernet.Recieve = Destinationport
+                If (Ethernet.DestinationPort <> Destinationport) Or (Ethernet.LocalPort <> Localport) Then
+                    Ethernet.LocalPort = Localport
+                    Ethernet.DestinationPort = Destinationport
 
                 End If
                 ' True only when the socket was built.
@@ -969,8 +967,8 @@ Public Class Communication
                         Ethernet.UDPlistener.Close()
                         Ethernet.UDPlistener = Nothing
                     End If
-                    Ethernet.UDPlistener = New System.Net.Sockets.UdpClient(Ethernet.Send)
-                    Ethernet.EP = New System.Net.IPEndPoint(System.Net.IPAddress.Broadcast, Ethernet.Recieve)
+                    Ethernet.UDPlistener = New System.Net.Sockets.UdpClient(Ethernet.LocalPort)
+                    Ethernet.EP = New System.Net.IPEndPoint(System.Net.IPAddress.Broadcast, Ethernet.DestinationPort)
 
                     Ethernet.state = New Ethernet.UDP.UdpState(Ethernet.UDPlistener, Ethernet.EP)
                     Ethernet.UDPlistener.BeginReceive(AddressOf DataReceived, Ethernet.state)
@@ -1048,17 +1046,17 @@ Public Class Communication
 
                 Dim updatenumber As Integer = 0
 
-                Dim BoolZX As Boolean
+                Dim AdapterUp As Boolean
                 Dim BoolDHCP As Boolean
-                Dim ipproi As Net.NetworkInformation.IPInterfaceProperties
+                Dim ipProperties As Net.NetworkInformation.IPInterfaceProperties
                 For Each N In AllNICs
 
                     BoolDHCP = False
-                    ipproi = N.GetIPProperties()
+                    ipProperties = N.GetIPProperties()
                     If N.OperationalStatus = Net.NetworkInformation.OperationalStatus.Up Then
-                        BoolZX = True
+                        AdapterUp = True
                     Else
-                        BoolZX = False
+                        AdapterUp = False
                     End If
                     Dim ipv4prop As Net.NetworkInformation.IPv4InterfaceProperties = N.GetIPProperties.GetIPv4Properties
                     If Not IsNothing(ipv4prop) Then
@@ -1082,7 +1080,7 @@ Public Class Communication
                         macstring = macstring.Substring(0, macstring.Length - 1)
                         .MACaddress = macstring
                         .NICtype = N.NetworkInterfaceType.ToString
-                        Dim ipv4 = ipproi.UnicastAddresses.Where(Function(u) u.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).ToList()
+                        Dim ipv4 = ipProperties.UnicastAddresses.Where(Function(u) u.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork).ToList()
                         If ipv4.Count > 0 Then
                             ' The last IPv4 unicast address is taken, and the mask loop below also
                             ' ends on it, so IPaddress and SubnetMask come from the same entry.
@@ -1093,7 +1091,7 @@ Public Class Communication
                             .IPaddress = "0.0.0.0"
                         End If
                         .DHCPenabled = BoolDHCP
-                        .AdapterActive = BoolZX
+                        .AdapterActive = AdapterUp
                         ' Speed is in bits per second.
                         .AdapterSpeed = N.Speed
                         Dim v As Net.NetworkInformation.UnicastIPAddressInformation
@@ -1354,22 +1352,22 @@ Public Class Communication
         End Sub
 
         Public Shared Function ListComPorts() As String()
-            Dim va = System.IO.Ports.SerialPort.GetPortNames
-            Dim val As Integer
+            Dim portNames = System.IO.Ports.SerialPort.GetPortNames
+            Dim portNumber As Integer
 
-            For i As Integer = 0 To va.Length - 1
+            For i As Integer = 0 To portNames.Length - 1
                 ' Stripping COM and padding to five digits makes the string sort numeric: COM10
                 ' and COM2 become 00010 and 00002 and end up as COM2, COM10. A name without digits
                 ' after COM makes CInt throw.
-                va(i) = va(i).Replace("COM", "").PadLeft(5, "0"c)
+                portNames(i) = portNames(i).Replace("COM", "").PadLeft(5, "0"c)
             Next
-            Array.Sort(va)
+            Array.Sort(portNames)
 
-            Dim lst(va.Length - 1) As String
+            Dim lst(portNames.Length - 1) As String
 
-            For i As Integer = 0 To va.Length - 1
-                val = CInt(va(i))
-                lst(i) = "COM" & val
+            For i As Integer = 0 To portNames.Length - 1
+                portNumber = CInt(portNames(i))
+                lst(i) = "COM" & portNumber
             Next
 
             Return lst

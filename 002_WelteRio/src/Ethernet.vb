@@ -14,8 +14,8 @@ Public Class Ethernet
     Shared EP As IPEndPoint
     Shared UDPlistener As UdpClient
     Shared state As UDP.UdpState
-    Shared Send As Integer = 30718
-    Shared Recieve As Integer = 30719
+    Shared LocalPort As Integer = 30718
+    Shared DestinationPort As Integer = 30719
 
 #Region "TCP server"
     Public Class TCP_server
@@ -525,25 +525,25 @@ Public Class Ethernet
                                         ' ClientMessage, so one message may hold several sends
                                         ' from the client or only part of one; message boundaries
                                         ' from the stream are not kept.
-                                        Dim test As New List(Of Byte)
+                                        Dim receivedBytes As New List(Of Byte)
                                         SyncLock info.DataQueue
                                             Do While info.DataQueue.Count > 0
-                                                test.Add(info.DataQueue.Dequeue)
+                                                receivedBytes.Add(info.DataQueue.Dequeue)
                                             Loop
                                         End SyncLock
 
                                         Dim cltemp As IPEndPoint
                                         cltemp = CType(info.Client.Client.RemoteEndPoint, IPEndPoint)
 
-                                        Dim tempbuf As New ClientMessage
+                                        Dim clientMessage As New ClientMessage
 
 
-                                        If test.Count > 0 Then
-                                            tempbuf.ip = cltemp.Address
-                                            tempbuf.port = cltemp.Port
-                                            tempbuf.Message = test.ToArray
+                                        If receivedBytes.Count > 0 Then
+                                            clientMessage.ip = cltemp.Address
+                                            clientMessage.port = cltemp.Port
+                                            clientMessage.Message = receivedBytes.ToArray
 
-                                            AddData(tempbuf)
+                                            AddData(clientMessage)
 
                                         End If
 
@@ -584,8 +584,8 @@ Public Class Ethernet
                 Loop Until monitorInfo.Cancel = True
 
                 SyncLock monitorInfo.Connections
-                    For Each cltx In monitorInfo.Connections
-                        cltx.Client.Close()
+                    For Each info In monitorInfo.Connections
+                        info.Client.Close()
                         Trace.WriteLine("CLient close")
                     Next
                     monitorInfo.Connections.Clear()
@@ -612,14 +612,14 @@ Public Class Ethernet
             SyncLock m.Connections
                 ' The loop walks a copy, because entries are removed from m.Connections inside it and
                 ' changing a list while enumerating it directly throws.
-                For Each Pr In m.Connections.ToArray()
+                For Each info In m.Connections.ToArray()
 
                     Try
                         ' Check whether the client has silently disconnected.
                         ' A manual check is first performed to see whether the connection is in
                         ' a bad state; if so, an exception is thrown and the connection is removed.
 
-                        Dim socket = Pr.Client.Client
+                        Dim socket = info.Client.Client
                         Dim blocking = socket.Blocking
                         Try
                             Dim tmp() As Byte = New Byte() {0}
@@ -632,7 +632,7 @@ Public Class Ethernet
                             ' 10035 == WSAEWOULDBLOCK
                             If Not ex.NativeErrorCode.Equals(10035) Then
                                 Trace.WriteLine("Disconnected: error code: " & ex.NativeErrorCode)
-                                m.Connections.Remove(Pr)
+                                m.Connections.Remove(info)
                             End If
                         Finally
                             ' The probe switches the socket to non-blocking, so the original mode is
@@ -641,11 +641,11 @@ Public Class Ethernet
                             socket.Blocking = blocking
                         End Try
 
-                        If Pr.Client.Connected Then
+                        If info.Client.Connected Then
 
 
                             Dim clientinfo As IPEndPoint
-                            clientinfo = CType(Pr.Client.Client.RemoteEndPoint, IPEndPoint)
+                            clientinfo = CType(info.Client.Client.RemoteEndPoint, IPEndPoint)
                             tempcl.IPadd = clientinfo.Address
                             tempcl.RemotePort = clientinfo.Port
                             ' ConnectedClient is a structure, so Add stores a copy and reusing tempcl
@@ -654,11 +654,11 @@ Public Class Ethernet
 
                             Trace.WriteLine("Current active client :" & clientinfo.Address.ToString & ":" & clientinfo.Port.ToString)
                         Else
-                            m.Connections.Remove(Pr)
+                            m.Connections.Remove(info)
                         End If
                     Catch ex As Exception
                         Trace.WriteLine(ex)
-                        m.Connections.Remove(Pr)
+                        m.Connections.Remove(info)
                     End Try
                 Next
 
@@ -1524,9 +1524,9 @@ Public Class Ethernet
 
             ' Localport is the local port the socket binds to; Destinationport is the port
             ' broadcasts are sent to.
-            If Ethernet.Recieve <> Destinationport Or Ethernet.Send <> Localport Then
-                Ethernet.Send = Localport
-                Ethernet.Recieve = Destinationport
+            If Ethernet.DestinationPort <> Destinationport Or Ethernet.LocalPort <> Localport Then
+                Ethernet.LocalPort = Localport
+                Ethernet.DestinationPort = Destinationport
             End If
 
             ' True only when the socket was built.
@@ -1622,8 +1622,8 @@ Public Class Ethernet
                     Ethernet.UDPlistener = Nothing
                 End If
 
-                Ethernet.UDPlistener = New UdpClient(Ethernet.Send)
-                Ethernet.EP = New IPEndPoint(IPAddress.Broadcast, Ethernet.Recieve)
+                Ethernet.UDPlistener = New UdpClient(Ethernet.LocalPort)
+                Ethernet.EP = New IPEndPoint(IPAddress.Broadcast, Ethernet.DestinationPort)
 
                 Ethernet.state = New UdpState(Ethernet.UDPlistener, Ethernet.EP)
 
@@ -1721,23 +1721,23 @@ Public Class Ethernet
                 Dim NicList As New List(Of NICinfo)
 
                 Dim i As Integer = 0
-                Dim flg As Boolean
+                Dim adapterUp As Boolean
                 For Each netInterface As NetworkInterface In netInterfaceList
 
-                    Dim chk As Boolean = False
+                    Dim dhcpEnabled As Boolean = False
                     Dim ips As System.Net.NetworkInformation.IPInterfaceProperties
                     ips = netInterface.GetIPProperties()
 
                     If netInterface.OperationalStatus = OperationalStatus.Up Then
-                        flg = True
+                        adapterUp = True
                     Else
-                        flg = False
+                        adapterUp = False
                     End If
                     Dim ips4 As System.Net.NetworkInformation.IPv4InterfaceProperties
                     ips4 = netInterface.GetIPProperties().GetIPv4Properties()
 
                     If Not IsNothing(ips4) Then
-                        chk = ips4.IsDhcpEnabled
+                        dhcpEnabled = ips4.IsDhcpEnabled
 
                     End If
 
@@ -1753,16 +1753,16 @@ Public Class Ethernet
                         ' pairs, so "001A2B3C4D5E" becomes "00:1A:2B:3C:4D:5E". An adapter with no
                         ' physical address gives "00:00:00:00:00:00", and for a longer address
                         ' only the first six pairs are kept.
-                        Dim temp As String = netInterface.GetPhysicalAddress().ToString.PadLeft(12, "0"c)
+                        Dim mac As String = netInterface.GetPhysicalAddress().ToString.PadLeft(12, "0"c)
 
-                        Dim mactemp As String = ""
+                        Dim macString As String = ""
                         For n As Integer = 0 To 5
-                            mactemp &= temp.Substring(n * 2, 2) & ":"
+                            macString &= mac.Substring(n * 2, 2) & ":"
                         Next
 
-                        mactemp = mactemp.Substring(0, mactemp.Length - 1)
+                        macString = macString.Substring(0, macString.Length - 1)
 
-                        .MACaddress = mactemp
+                        .MACaddress = macString
 
                         .NICtype = netInterface.NetworkInterfaceType.ToString
 
@@ -1776,8 +1776,8 @@ Public Class Ethernet
                             .IPaddress = "0.0.0.0"
                         End If
 
-                        .DHCPenabled = chk
-                        .AdapterActive = flg
+                        .DHCPenabled = dhcpEnabled
+                        .AdapterActive = adapterUp
                         .AdapterSpeed = netInterface.Speed
 
                         ' Each pass overwrites SubnetMask, so the last IPv4 unicast entry decides

@@ -38,12 +38,12 @@ Public Class NetTools
         Try
             ' All four values are read in the same byte order, so the masked comparison does
             ' not depend on endianness.
-            Dim origSubnetHost As Long = BitConverter.ToUInt32(IPHost.GetAddressBytes, 0)
-            Dim ipnetHost As Long = BitConverter.ToUInt32(SubnetHost.GetAddressBytes, 0)
+            Dim ipHostValue As Long = BitConverter.ToUInt32(IPHost.GetAddressBytes, 0)
+            Dim subnetHostValue As Long = BitConverter.ToUInt32(SubnetHost.GetAddressBytes, 0)
             Dim ipGuestValue As Long = BitConverter.ToUInt32(IPGuest.GetAddressBytes, 0)
-            Dim ipnetGuest As Long = BitConverter.ToUInt32(SubnetGuest.GetAddressBytes, 0)
+            Dim subnetGuestValue As Long = BitConverter.ToUInt32(SubnetGuest.GetAddressBytes, 0)
             Dim origMacGuest As Long = BitConverter.ToUInt32(IPHost.GetAddressBytes, 0)
-            If ((ipnetHost Or ipnetGuest) And ipGuestValue) = ((ipnetHost Or ipnetGuest) And origSubnetHost) Then
+            If ((subnetHostValue Or subnetGuestValue) And ipGuestValue) = ((subnetHostValue Or subnetGuestValue) And ipHostValue) Then
                 Return True
             Else
                 Return False
@@ -192,22 +192,22 @@ lBl_RestartUDP:
 
                             Try
 
-                                ' If the converter returns Nothing, R.MAC throws. The empty
+                                ' If the converter returns Nothing, ReplyDevice.MAC throws. The empty
                                 ' Catch then drops that reply.
-                                R = Discovery_ConvertBytesToDevice(System.Text.Encoding.ASCII.GetString(returnbyte))
+                                ReplyDevice = Discovery_ConvertBytesToDevice(System.Text.Encoding.ASCII.GetString(returnbyte))
                                 doubledevice = False
                                 ' Replies are matched by MAC, so a device that answers
                                 ' repeatedly is listed once.
                                 If _Devicesfound.Count > 0 Then
-                                    TempR = _Devicesfound.ToArray
-                                    For Each S As Discovery_Device In TempR
-                                        If S.MAC = R.MAC Then doubledevice = True
+                                    KnownDevices = _Devicesfound.ToArray
+                                    For Each S As Discovery_Device In KnownDevices
+                                        If S.MAC = ReplyDevice.MAC Then doubledevice = True
                                     Next
                                 End If
                                 If doubledevice = False Then
                                     RaiseEvent AutoDiscovery_Progress_Changed(index)
                                     AutoDiscovery_Status = "Device found Converting"
-                                    _Devicesfound.Enqueue(R)
+                                    _Devicesfound.Enqueue(ReplyDevice)
                                 End If
                             Catch
 
@@ -231,8 +231,8 @@ lBl_RestartUDP:
 
         End Sub
 
-        Private R As VelveRia.NORVATEC_NetTools.Discovery_Device
-        Private TempR As Discovery_Device()
+        Private ReplyDevice As VelveRia.NORVATEC_NetTools.Discovery_Device
+        Private KnownDevices As Discovery_Device()
         Private doubledevice As Boolean = False
 
         ''' <summary>
@@ -636,7 +636,7 @@ lBl_RestartUDP:
                     If NIC.SubnetMask <> "0.0.0.0" And Not IsNothing(NIC.SubnetMask) Then
                         If NIC.IPaddress <> "0.0.0.0" And Not IsNothing(NIC.IPaddress) Then
 
-                            SubnetIPstrings = CalcIT(NIC.IPaddress, NIC.SubnetMask)
+                            SubnetIPstrings = ListSubnetIPs(NIC.IPaddress, NIC.SubnetMask)
                             ' The adapter's own address is recorded so that it is skipped when
                             ' another adapter's subnet is listed.
                             CheckedIPs.Enqueue(NIC.IPaddress)
@@ -662,7 +662,7 @@ lBl_RestartUDP:
             Return Q.ToArray
         End Function
 
-        Private Shared Function CalcIT(ByVal IPaddr As String, ByVal Subnet As String) As String()
+        Private Shared Function ListSubnetIPs(ByVal IPaddr As String, ByVal Subnet As String) As String()
 
             Try
                 Dim ipHost As System.Net.IPAddress = System.Net.IPAddress.Parse(IPaddr)
@@ -736,7 +736,7 @@ lBl_RestartUDP:
 
         Private Shared Function ResolveIPs(ByVal IPnumbers() As String) As VelveRia.NORVATEC_NetTools.NetInfo()
             Dim ret(IPnumbers.Length - 1) As VelveRia.NORVATEC_NetTools.NetInfo
-            Dim devicenaam As String = Nothing
+            Dim deviceName As String = Nothing
             For index As Integer = 0 To IPnumbers.Length - 1
 
 
@@ -744,13 +744,13 @@ lBl_RestartUDP:
                 If Not IsNothing(mac) Then
                     ' This relies on the twelve-digit form from Resolve_IP2MAC. For example,
                     ' "A1B2C3D4E5F6" becomes "A1:B2:C3:D4:E5:F6".
-                    devicenaam = String.Format("{0}:{1}:{2}:{3}:{4}:{5}", mac.Substring(0, 2), mac.Substring(2, 2), mac.Substring(4, 2), mac.Substring(6, 2), mac.Substring(8, 2), mac.Substring(10, 2))
+                    deviceName = String.Format("{0}:{1}:{2}:{3}:{4}:{5}", mac.Substring(0, 2), mac.Substring(2, 2), mac.Substring(4, 2), mac.Substring(6, 2), mac.Substring(8, 2), mac.Substring(10, 2))
                     ret(index) = New VelveRia.NORVATEC_NetTools.NetInfo
                     ret(index).IPaddress = IPnumbers(index)
                     ' Addresses with this prefix are shown as NORVATEC followed by the last
                     ' three octets.
-                    If devicenaam.StartsWith("00:06:77:") Then devicenaam = devicenaam.Replace("00:06:77:", "NORVATEC")
-                    ret(index).MACaddress = devicenaam
+                    If deviceName.StartsWith("00:06:77:") Then deviceName = deviceName.Replace("00:06:77:", "NORVATEC")
+                    ret(index).MACaddress = deviceName
                 End If
             Next
 

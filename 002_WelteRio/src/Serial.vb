@@ -152,9 +152,8 @@ Public Class Serial
         Return 0
     End Function
     Private Sub RS232_Recieve_available()
-        ' This local CB hides the class-level packet queue. Bytes collect here, and only the
-        ' finished array reaches the shared queue through AddData.
-        Dim CB As Concurrent.ConcurrentQueue(Of Byte) = New Concurrent.ConcurrentQueue(Of Byte)        'Temporary package container
+        ' Bytes collect here, and only the finished array reaches the queue through AddData.
+        Dim Packet As Concurrent.ConcurrentQueue(Of Byte) = New Concurrent.ConcurrentQueue(Of Byte)        'Temporary package container
         Dim Bytes() As Byte = New Byte(SP.BytesToRead) {}                               'The actual package
         ' Any read error, such as the port closing mid-packet, is swallowed and the bytes read so
         ' far are dropped.
@@ -162,7 +161,7 @@ Public Class Serial
             If UseHeaderbytes = 0 Then
                 Do
                     While SP.BytesToRead > 0
-                        CB.Enqueue(SP.ReadByte)
+                        Packet.Enqueue(SP.ReadByte)
                     End While
                     ' A packet ends after 20 ms without new bytes. At 9600 baud a 10-bit character
                     ' takes about 1.04 ms, so the gap is roughly 19 character times.
@@ -177,19 +176,19 @@ Public Class Serial
                 ' Without a start byte there is no packet. The loop above consumed the start byte,
                 ' so it is put back at the front of the packet.
                 If Start = HeaderBytes Then
-                    CB.Enqueue(HeaderBytes)
+                    Packet.Enqueue(HeaderBytes)
                     ' The packet is read up to its end byte (NewLine, from ReadTo); ReadByte waits
                     ' up to the read timeout for bytes still on their way, so a packet that
                     ' arrives in pieces stays whole.
                     Dim Received As Integer
                     Do
                         Received = SP.ReadByte
-                        CB.Enqueue(Received)
+                        Packet.Enqueue(Received)
                     Loop Until Received = AscW(SP.NewLine)
                 End If
             End If
 
-            If CB.Count > 0 Then AddData(CB.ToArray)    'Add a complete package 
+            If Packet.Count > 0 Then AddData(Packet.ToArray)    'Add a complete package 
         Catch ex As Exception
         End Try
 

@@ -223,19 +223,19 @@ Public Class USB
                     ' are skipped by the empty Catch.
                     If device2("SERVICE").tolower <> "usbhub" Then
                         If SupportedDevices.Contains(device2("Description")) Then
-                            Dim Somethingnew As USBdev = Nothing
+                            Dim FoundDevice As USBdev = Nothing
                             Dim USBString As String = device2("PNPDeviceID")
                             ' The four characters after "VID_" and "PID_" are the hex IDs. For
                             ' example, "USB\VID_0ABC&PID_1234\..." gives "0ABC" and "1234".
                             Dim USBVID As String = USBString.Substring(USBString.IndexOf("VID_") + 4, 4)
                             Dim USBPID As String = USBString.Substring(USBString.IndexOf("PID_") + 4, 4)
 
-                            Somethingnew.Device_Description = device2("Description")
-                            Somethingnew.Vendor_ID = USBVID
-                            Somethingnew.Product_ID = USBPID
-                            Somethingnew.Class_GUID = device2("CLASSGUID")
-                            Somethingnew.USB_String = USBString
-                            Ret.Add(Somethingnew)
+                            FoundDevice.Device_Description = device2("Description")
+                            FoundDevice.Vendor_ID = USBVID
+                            FoundDevice.Product_ID = USBPID
+                            FoundDevice.Class_GUID = device2("CLASSGUID")
+                            FoundDevice.USB_String = USBString
+                            Ret.Add(FoundDevice)
                         End If
                     End If
                 Catch
