@@ -52,8 +52,6 @@ Public Class Communication
             Dim GuestSN As System.Net.IPAddress = System.Net.IPAddress.Parse(SubnetGuest)
             Dim GuestSNValue As Long = BitConverter.ToUInt32(GuestSN.GetAddressBytes(), 0)
 
-            Dim SNHostAddress As Long = BitConverter.ToUInt32(HostIP.GetAddressBytes(), 0)
-
             Dim network As Long = (HostSNValue Or GuestSNValue)
 
             If ((network And GuestIPValue) = (network And HostIPValue)) Then
@@ -155,13 +153,12 @@ Public Class Communication
             ''' Returns a ClientMessage with ip and Message both Nothing when the queue is empty.
             ''' </summary>
             Public Shared Function Readavailable() As ClientMessage
-                Dim nullreturn As ClientMessage = Nothing
 
                 If (CB.Count > 0) Then
-                    Dim boolsucces = CB.TryDequeue(Retval)
+                    CB.TryDequeue(Retval)
                     Return Retval
                 End If
-                Return nullreturn
+                Return Nothing
             End Function
             Private Shared Sub AddData(input As ClientMessage)
                 CB.Enqueue(input)
@@ -358,23 +355,16 @@ Public Class Communication
                 ListenForNewClient()
 
                 Dim remoteEP As IPEndPoint = CType(NCI.Client.Client.RemoteEndPoint, IPEndPoint)
-
-                Dim clienta As ConnectedClient = Nothing
                 Trace.WriteLine("New Client at: " & remoteEP.Address.ToString & ":" & remoteEP.Port.ToString)
                 UpdateActiveConnections()
 
 
                 ' Starts the first read; DoReadData re-arms itself after each completed read.
                 NCI.AwaitData()
-
-                Dim updateAction As Action = AddressOf UpdateActiveConnections
             End Sub
             Private Shared Sub DoMonitorConnections()
                 Try
-                    Dim updateClientAction As Action = AddressOf UpdateActiveConnections
                     Dim NMI As MonitorInfo = CType(_ConnectionMontior.AsyncState, MonitorInfo)
-                    Dim ActiveClientLIST As New List(Of ConnectedClient)
-                    Dim clienta As ConnectedClient = Nothing
 
                     Do
 
@@ -405,12 +395,11 @@ Public Class Communication
                                                     receivedBytes.Add(NCI.DataQueue.Dequeue())
                                                 End While
                                             End SyncLock
-                                            Dim vEP As IPEndPoint = CType(NCI.Client.Client.RemoteEndPoint, IPEndPoint)
                                             Dim clientMessage As New ClientMessage
 
                                             If receivedBytes.Count > 0 Then
-                                                clientMessage.ip = vEP.Address
-                                                clientMessage.port = vEP.Port
+                                                clientMessage.ip = remoteEP.Address
+                                                clientMessage.port = remoteEP.Port
                                                 clientMessage.Message = receivedBytes.ToArray
                                                 AddData(clientMessage)
 
@@ -463,7 +452,6 @@ Public Class Communication
                 _ActiveConnections = _Connections.Count
 
                 Dim ActiveClients As New List(Of ConnectedClient)
-                ActiveClients.Clear()
                 Dim CL As ConnectedClient = Nothing
                 Dim NFO As MonitorInfo = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
@@ -685,7 +673,7 @@ Public Class Communication
             Public Function Readavailable() As Byte()
 
                 If CB.Count > 0 Then
-                    Dim success = CB.TryDequeue(retval)
+                    CB.TryDequeue(retval)
                     Return retval
 
                 End If
@@ -739,8 +727,7 @@ Public Class Communication
             ''' and not on the UI thread.
             ''' </summary>
             Private Sub InvokeAppendOutput(message() As Byte)
-                Dim appendAction As Action(Of Byte()) = AddressOf AppendOutput
-                appendAction.Invoke(message)
+                AppendOutput(message)
             End Sub
             Public Sub SendString(Message As String)
 
@@ -888,7 +875,7 @@ Public Class Communication
             Public Function Readavailable() As Byte()
 
                 If CB.Count > 0 Then
-                    Dim success = CB.TryDequeue(retval)
+                    CB.TryDequeue(retval)
                     Return retval
 
                 End If
@@ -1179,7 +1166,7 @@ Public Class Communication
         Public Shared Function Readavailable() As Byte()
 
             If CB.Count > 0 Then
-                Dim success = CB.TryDequeue(Retval)
+                CB.TryDequeue(Retval)
                 Return Retval
 
             End If
@@ -1300,7 +1287,6 @@ Public Class Communication
         Private Shared Sub RS232_Recieve_available()
 
             Dim Datareceived As New ConcurrentQueue(Of Byte)
-            Dim buffer(SP.BytesToRead) As Byte
 
             Try
                 If UseHeaderbytes = False Then
@@ -1452,7 +1438,7 @@ Public Class Communication
         Public Shared Function Readavailable() As Byte()
 
             If CB.Count > 0 Then
-                Dim success = CB.TryDequeue(Retval)
+                CB.TryDequeue(Retval)
                 Return Retval
 
             End If
@@ -1556,15 +1542,13 @@ Public Class Communication
         ''' </summary>
         Public Shared Function Send(str As String) As Boolean
 
-            Dim strToUsb As String = str
-
             Try
-                If String.IsNullOrEmpty(strToUsb) = False Then
+                If String.IsNullOrEmpty(str) = False Then
                     Dim iBytesWritten As Integer
                     ' Encoding.Default is the system ANSI code page, unlike the ASCII used by the
                     ' TCP senders. Failures, the 5000 ms timeout and empty input all surface as
                     ' thrown Writer Error exceptions; this never returns False.
-                    ec = writer.Write(Text.Encoding.Default.GetBytes(strToUsb), 5000, iBytesWritten)
+                    ec = writer.Write(Text.Encoding.Default.GetBytes(str), 5000, iBytesWritten)
                     If ec <> ErrorCode.None Then
                         Throw New Exception(UsbDevice.LastErrorString)
                     End If
@@ -1583,13 +1567,11 @@ Public Class Communication
         ''' </summary>
         Public Shared Function Send(str As Byte()) As Boolean
 
-            Dim strToUsb As Byte() = str
-
             Try
                 ' Nothing as str throws here, and that is also rethrown as a Writer Error.
-                If ((str.Length <> 0) Or False) Then
+                If str.Length <> 0 Then
                     Dim iBytesWritten As Integer
-                    ec = writer.Write(strToUsb, 5000, iBytesWritten)
+                    ec = writer.Write(str, 5000, iBytesWritten)
                     If ec <> ErrorCode.None Then
                         Throw New Exception(UsbDevice.LastErrorString)
                     End If
@@ -1659,7 +1641,7 @@ Public Class Communication
                                 usd.Vendor_ID = vidString
                                 usd.Product_ID = pidString
                                 usd.Class_GUID = CStr(d.Item("CLASSGUID"))
-                                usd.USB_String = CStr(USBstring)
+                                usd.USB_String = USBstring
 
                                 listresults.Add(usd)
 

@@ -472,33 +472,23 @@ Public Class Ethernet
 
             Dim clientinfo As IPEndPoint = CType(connectionInfo.Client.Client.RemoteEndPoint, IPEndPoint)
 
-            Dim Nclientxxx As ConnectedClient
-
             Trace.WriteLine("New Client at: " & clientinfo.Address.ToString & ":" & clientinfo.Port.ToString)
             UpdateActiveConnections()
 
             ' Wait for data to arrive from this client.
             connectionInfo.AwaitData()
 
-            Dim tt1 As New Action(AddressOf UpdateActiveConnections)
-
         End Sub
 
         Private Sub DoMonitorConnections()
 
             Try
-                Dim tt1 As New Action(AddressOf UpdateActiveConnections)
-
                 Dim monitorInfo = DirectCast(_ConnectionMontior.AsyncState, MonitorInfo)
 
                 ' Clients are closed in two cases:
                 '    1) An attempt to send data fails.
                 '    2) The read never gets data and throws an exception; this signifies
                 '       that the connection is stale/broken.
-
-
-                Dim ActiveClientList As New List(Of ConnectedClient)
-                Dim tempcl As New ConnectedClient
 
                 Do
 
@@ -532,15 +522,12 @@ Public Class Ethernet
                                             Loop
                                         End SyncLock
 
-                                        Dim cltemp As IPEndPoint
-                                        cltemp = CType(info.Client.Client.RemoteEndPoint, IPEndPoint)
-
                                         Dim clientMessage As New ClientMessage
 
 
                                         If receivedBytes.Count > 0 Then
-                                            clientMessage.ip = cltemp.Address
-                                            clientMessage.port = cltemp.Port
+                                            clientMessage.ip = clientinfo.Address
+                                            clientMessage.port = clientinfo.Port
                                             clientMessage.Message = receivedBytes.ToArray
 
                                             AddData(clientMessage)
@@ -601,7 +588,6 @@ Public Class Ethernet
             _ActiveConnections = _Connections.Count
 
             Dim ActiveClientList As New List(Of ConnectedClient)
-            ActiveClientList.Clear()
             Dim tempcl As New ConnectedClient
 
             Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
@@ -756,9 +742,6 @@ Public Class Ethernet
         End Sub
 
 
-        Private Retstring As String
-
-
         ''' <summary>
         ''' Connect to an ip address and port using TCP
         ''' </summary>
@@ -803,8 +786,6 @@ Public Class Ethernet
 
             Try
                 If _Connection IsNot Nothing Then Client_Disconnect()
-                Dim TList As IPAddress = Nothing
-                IPAddress.TryParse(IP, TList)
                 P = New System.Net.NetworkInformation.Ping
                 ' Ping accepts a host name, but IPAddress.Parse below throws for one and the catch
                 ' returns False, so only literal addresses can connect.
@@ -971,8 +952,7 @@ Public Class Ethernet
 
         Private Sub InvokeAppendOutput(ByVal message() As Byte)
 
-            Dim d = New Action(Of Byte())(AddressOf AppendOutput)
-            d.Invoke(message)
+            AppendOutput(message)
 
         End Sub
 
@@ -1067,9 +1047,7 @@ Public Class Ethernet
 
                 If _Connection IsNot Nothing AndAlso _Connection.Client.Connected AndAlso _Connection.Stream IsNot Nothing Then
 
-                    Dim data() As Byte = Message
-
-                    _Connection.Stream.Write(data, 0, data.Length)
+                    _Connection.Stream.Write(Message, 0, Message.Length)
 
                 Else
                     If _Connection.Client.Connected = False Then
@@ -1283,12 +1261,8 @@ Public Class Ethernet
         End Sub
 
 
-        Private Retstring As String
-
-
         Private Client As Socket
         Private _Connected As Boolean = False
-        Private _RecieveBuffer(4096) As Byte
         Private response As String = String.Empty
         Private receiveDone As New ManualResetEvent(False)
 

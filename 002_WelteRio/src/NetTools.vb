@@ -7,16 +7,12 @@ Imports VelveRia.NORVATEC_NetTools
 
 Public Class NetTools
 
-    Private Shared _address As IPAddress
-
 
     Public Shared Function Resolve_IP2MAC(ByVal address As IPAddress) As String
-        _address = address
-        ' The argument is read, not the shared field, which another thread may have set meanwhile.
-        Dim intAddress As UInteger = CType(BitConverter.ToUInt32(address.GetAddressBytes, 0), UInteger)
+        Dim intAddress As UInteger = BitConverter.ToUInt32(address.GetAddressBytes, 0)
         ' SendARP fills at most six bytes and writes the actual length back into MacAddrLen.
         Dim macAddr As Byte() = New Byte(5) {}
-        Dim MacAddrLen As Integer = CInt(macAddr.Length)
+        Dim MacAddrLen As Integer = macAddr.Length
         Dim intReturn As Integer = CInt(NativeMethods.IPHelper.SendARP(intAddress, 0, macAddr, MacAddrLen))
         If intReturn = NativeMethods.IPHelper.NO_ERROR Then
             ' PhysicalAddress.ToString gives twelve hex digits with no separators.
@@ -265,18 +261,17 @@ lBl_RestartUDP:
             Dim tmpbyte(15) As Byte
             Dim RND As New Random
 
-            ' VB converts the hex-literal string, so this stores 16.
-            tmpbyte(0) = CType("&H10", Byte)
-            tmpbyte(1) = CType("&H0", Byte)
-            tmpbyte(2) = CType("&H0", Byte)
-            tmpbyte(3) = CType("&H0", Byte)
+            tmpbyte(0) = &H10
+            tmpbyte(1) = &H0
+            tmpbyte(2) = &H0
+            tmpbyte(3) = &H0
             ' Bytes 4 to 9 are the target MAC field, which is all &HFF here.
-            tmpbyte(4) = CType("&Hff", Byte)
-            tmpbyte(5) = CType("&Hff", Byte)
-            tmpbyte(6) = CType("&Hff", Byte)
-            tmpbyte(7) = CType("&Hff", Byte)
-            tmpbyte(8) = CType("&Hff", Byte)
-            tmpbyte(9) = CType("&Hff", Byte)
+            tmpbyte(4) = &HFF
+            tmpbyte(5) = &HFF
+            tmpbyte(6) = &HFF
+            tmpbyte(7) = &HFF
+            tmpbyte(8) = &HFF
+            tmpbyte(9) = &HFF
             tmpbyte(10) = ID(0)
             tmpbyte(11) = ID(1)
             tmpbyte(12) = ID(2)
@@ -398,8 +393,8 @@ lBl_RestartUDP:
 
             Dim RND As New Random
             Dim tmpbyte(15) As Byte
-            tmpbyte(0) = CType("&H11", Byte)
-            tmpbyte(1) = CType("&H0", Byte)
+            tmpbyte(0) = &H11
+            tmpbyte(1) = &H0
             ' The length is stored high byte first. For example, 300 characters is &H012C, so
             ' byte 2 is &H01 and byte 3 is &H2C.
             tmpbyte(2) = StringLengthLsb(1)
@@ -586,8 +581,7 @@ lBl_RestartUDP:
 
             For index As Integer = 0 To IPnumbers.Length - 1
                 ' Strings that are not valid addresses are skipped and appear in neither list.
-                Dim tr As Boolean = IPAddress.TryParse(IPnumbers(index), Tmp)
-                If tr Then
+                If IPAddress.TryParse(IPnumbers(index), Tmp) Then
                     Dim T As New Threading.Thread(AddressOf Ping)
                     T.Start(IPnumbers(index))
                     Pings.Add(T)

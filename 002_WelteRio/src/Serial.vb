@@ -154,7 +154,6 @@ Public Class Serial
     Private Sub RS232_Recieve_available()
         ' Bytes collect here, and only the finished array reaches the queue through AddData.
         Dim Packet As Concurrent.ConcurrentQueue(Of Byte) = New Concurrent.ConcurrentQueue(Of Byte)        'Temporary package container
-        Dim Bytes() As Byte = New Byte(SP.BytesToRead) {}                               'The actual package
         ' Any read error, such as the port closing mid-packet, is swallowed and the bytes read so
         ' far are dropped.
         Try

@@ -150,12 +150,11 @@ Public Class USB
         ' Unlike Serial.Send, failures throw instead of returning False, wrapped with the full
         ' inner text. An empty string, or a call before USB_Connect, also ends in this exception.
         Try
-            Dim data As String = str
-            If Not String.IsNullOrEmpty(data) Then
+            If Not String.IsNullOrEmpty(str) Then
                 Dim bytesWritten As Integer
                 ' Text is encoded with the system ANSI code page, not ASCII. The write waits up to
                 ' 5000 ms.
-                ec = writer.Write(System.Text.Encoding.Default.GetBytes(data), 5000, bytesWritten)
+                ec = writer.Write(System.Text.Encoding.Default.GetBytes(str), 5000, bytesWritten)
                 If ec <> ErrorCode.Success Then
                     Throw New Exception(UsbDevice.LastErrorString)
                 End If
@@ -174,10 +173,9 @@ Public Class USB
     Public Shared Function Send(ByVal str As Byte()) As Boolean
         ' A Nothing or empty array also ends in the wrapped "Writer Error" exception.
         Try
-            Dim data As Byte() = str
             If str.Length <> 0 Then
                 Dim bytesWritten As Integer
-                ec = writer.Write(data, 5000, bytesWritten)
+                ec = writer.Write(str, 5000, bytesWritten)
                 If ec <> ErrorCode.Success Then
                     Throw New Exception(UsbDevice.LastErrorString)
                 End If
