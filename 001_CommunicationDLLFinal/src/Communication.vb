@@ -476,8 +476,7 @@ Public Class Communication
                                 sock.Blocking = False
                                 sock.Send(tmp, 0, SocketFlags.None)
                             Catch e As SocketException
-                                ' 10035 == WSAEWOULDBLOCK
-                                If Not e.NativeErrorCode.Equals(10035) Then
+                                If e.SocketErrorCode <> SocketError.WouldBlock Then
                                     Trace.WriteLine("Disconnected: error code: " & e.NativeErrorCode)
                                     NFO.Connections.Remove(NCI)
                                 End If

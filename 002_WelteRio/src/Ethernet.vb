@@ -615,8 +615,7 @@ Public Class Ethernet
                             ' gone, so the connection is dropped.
                             socket.Send(tmp, 0, SocketFlags.None)
                         Catch ex As SocketException
-                            ' 10035 == WSAEWOULDBLOCK
-                            If Not ex.NativeErrorCode.Equals(10035) Then
+                            If ex.SocketErrorCode <> SocketError.WouldBlock Then
                                 Trace.WriteLine("Disconnected: error code: " & ex.NativeErrorCode)
                                 m.Connections.Remove(info)
                             End If

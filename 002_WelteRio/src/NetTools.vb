@@ -289,9 +289,8 @@ lBl_RestartUDP:
                 While Not Input.StartsWith("<")
                     Input = Input.Substring(1, Input.Length - 1)
                 End While
-                ' Val("&H00") is 0, so every NUL character is removed before parsing, since
-                ' XML rejects it.
-                Dim tr As New System.IO.StringReader(Input.Replace(ChrW(Val("&H00")), ""))
+                ' Every NUL character is removed before parsing, since XML rejects it.
+                Dim tr As New System.IO.StringReader(Input.Replace(vbNullChar, ""))
                 Dim DF As New System.Xml.XmlDocument
                 ' With no resolver set, no external DTD or entity is fetched during Load.
                 DF.XmlResolver = Nothing

@@ -38,7 +38,7 @@ Public Class Serial
         RaiseEvent NewDataAvailable()
     End Sub
     Dim SP As New SerialPort
-    Private _SerialStarted As Boolean = 0
+    Private _SerialStarted As Boolean = False
     ''' <summary>
     ''' Holds the byte value that marks the start of a packet, not a count. It is set from ReadFrom.
     ''' </summary>
@@ -87,20 +87,20 @@ Public Class Serial
         If SP IsNot Nothing Then
             SP.Close()
         End If
-        _SerialStarted = 0
+        _SerialStarted = False
         SP = New System.IO.Ports.SerialPort(comport, Baudr, parity, databits, stopbits)
 
         Try
             SP.ReadTimeout = timeout
             SP.Open()
         Catch ex As Exception
-            Return 0
+            Return False
         End Try
         ' The handler is attached only after Open succeeds. On failure the function returns False
         ' and no handler is added.
         AddHandler SP.DataReceived, AddressOf RS232_Recieve_available
-        _SerialStarted = 1
-        Return 1
+        _SerialStarted = True
+        Return True
     End Function
     Public Function Serial_Open(ByVal comport As String, ByVal Baudr As baudrate, ByVal parity As System.IO.Ports.Parity, _
                                     ByVal databits As databits, ByVal stopbits As Stopbits, ByVal ReadFrom As Byte, ByVal ReadTo As Byte, ByVal Timeout As Integer) As Boolean
@@ -110,7 +110,7 @@ Public Class Serial
         If SP IsNot Nothing Then
             SP.Close()
         End If
-        _SerialStarted = 0
+        _SerialStarted = False
         SP = New System.IO.Ports.SerialPort(comport, Baudr, parity, databits, stopbits)
 
         Try
@@ -118,38 +118,38 @@ Public Class Serial
             SP.NewLine = Chr(ReadTo)
             SP.Open()
         Catch ex As Exception
-            Return 0
+            Return False
         End Try
         AddHandler SP.DataReceived, AddressOf RS232_Recieve_available
-        _SerialStarted = 1
-        Return 1
+        _SerialStarted = True
+        Return True
     End Function
     Public Function Serial_Close() As Boolean
         If SP IsNot Nothing Then
             SP.Close()
-            _SerialStarted = 0
+            _SerialStarted = False
             SP = Nothing
-            Return 1
+            Return True
         End If
-        Return 0
+        Return False
     End Function
     Public Function Send(ByVal str As String) As Boolean
         If SP IsNot Nothing Then
             If SP.IsOpen Then
                 SP.Write(str)
-                Return 1
+                Return True
             End If
         End If
-        Return 0
+        Return False
     End Function
     Public Function Send(ByVal str As Byte()) As Boolean
         If SP IsNot Nothing Then
             If SP.IsOpen Then
                 SP.Write(str, 0, str.Length)
-                Return 1
+                Return True
             End If
         End If
-        Return 0
+        Return False
     End Function
     Private Sub RS232_Recieve_available()
         ' Bytes collect here, and only the finished array reaches the queue through AddData.
@@ -157,7 +157,7 @@ Public Class Serial
         ' Any read error, such as the port closing mid-packet, is swallowed and the bytes read so
         ' far are dropped.
         Try
-            If UseHeaderbytes = 0 Then
+            If UseHeaderbytes = False Then
                 Do
                     While SP.BytesToRead > 0
                         Packet.Enqueue(SP.ReadByte)
