@@ -2,7 +2,6 @@ Imports System.Net
 Imports System.Net.NetworkInformation
 Imports System.IO
 Imports System.Net.Sockets
-Imports System.Net.Mime.MediaTypeNames
 Imports System.Threading
 
 Public Class Ethernet
