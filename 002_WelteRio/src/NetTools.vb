@@ -7,7 +7,6 @@ Imports VelveRia.NORVATEC_NetTools
 
 Public Class NetTools
 
-
     Public Shared Function Resolve_IP2MAC(ByVal address As IPAddress) As String
         Dim intAddress As UInteger = BitConverter.ToUInt32(address.GetAddressBytes, 0)
         ' SendARP fills at most six bytes and writes the actual length back into MacAddrLen.
