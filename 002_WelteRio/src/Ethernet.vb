@@ -353,10 +353,16 @@ Public Class Ethernet
         Public Sub Server_Send(ByVal message As String, Optional ByVal Cl As ConnectedClient = Nothing)
 
             'new routine to send any data. 
-            If Cl.RemotePort = Nothing Then ' no connection info given -> send to all
-                ' ASCII encoding turns each character outside 0 to 127 into "?".
-                Dim data = System.Text.Encoding.ASCII.GetBytes(message)
+            ' ASCII encoding turns each character outside 0 to 127 into "?".
+            Server_Send(System.Text.Encoding.ASCII.GetBytes(message), Cl)
 
+        End Sub
+
+
+        Public Sub Server_Send(ByVal message() As Byte, Optional ByVal Cl As ConnectedClient = Nothing)
+
+
+            If Cl.RemotePort = Nothing Then ' no connection info given -> send to all
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
 
                 ' A copy taken under the lock is walked, since the accept callback and the monitor
@@ -370,46 +376,6 @@ Public Class Ethernet
                     If info.Client.Connected Then
                         ' There is no Try here, so a failed Write reaches the caller and the other
                         ' clients in the loop do not get the message.
-                        info.Client.GetStream().Write(data, 0, data.Length)
-                    End If
-                Next
-
-            Else
-                Dim data = System.Text.Encoding.ASCII.GetBytes(message)
-
-                Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
-                ' The index into the active client list chooses the connection at the same
-                ' position in Connections, so both lists are read together under the lock.
-                Dim connections As ConnectionInfo()
-                Dim id As Integer
-                SyncLock m.Connections
-                    connections = m.Connections.ToArray()
-                    id = _ActiveClients.IndexOf(Cl)
-                End SyncLock
-                If id <= connections.Length - 1 And id > -1 Then
-                    If connections(id).Client.Connected Then
-                        connections(id).Client.GetStream().Write(data, 0, data.Length)
-                    End If
-                End If
-
-            End If
-
-        End Sub
-
-
-        Public Sub Server_Send(ByVal message() As Byte, Optional ByVal Cl As ConnectedClient = Nothing)
-
-
-            If Cl.RemotePort = Nothing Then ' no connection info given -> send to all
-                Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
-
-                Dim connections As ConnectionInfo()
-                SyncLock m.Connections
-                    connections = m.Connections.ToArray()
-                End SyncLock
-                For Each info In connections
-
-                    If info.Client.Connected Then
                         info.Client.GetStream().Write(message, 0, message.Length)
                     End If
                 Next
@@ -417,6 +383,8 @@ Public Class Ethernet
             Else
 
                 Dim m = CType(_ConnectionMontior.AsyncState, MonitorInfo)
+                ' The index into the active client list chooses the connection at the same
+                ' position in Connections, so both lists are read together under the lock.
                 Dim connections As ConnectionInfo()
                 Dim id As Integer
                 SyncLock m.Connections
