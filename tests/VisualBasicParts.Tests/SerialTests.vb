@@ -79,21 +79,26 @@ Public Class SerialTests
 
     ''' <summary>
     ''' A framed packet (start byte 02, end byte 03) that comes in two pieces, after a stray byte,
-    ''' is queued whole; bytes without a start byte give no packet.
+    ''' is queued whole; bytes without a start byte give no packet. The port of owner (of instance,
+    ''' or Nothing for the Shared class) is open on the peer with those start and end bytes.
     ''' </summary>
+    Private Shared Sub AssertFramedPacketsWhole(peer As PtyPeer, owner As Type, instance As Object, read As Func(Of Byte()), available As Func(Of Integer))
+        peer.Write(New Byte() {&H41, 2, &H42})
+        Dim rest = Threading.Tasks.Task.Delay(200).ContinueWith(Sub(t) peer.Write(New Byte() {&H43, 3}))
+        RaiseDataReceived(owner, instance, 3)
+        Assert.Equal(New Byte() {2, &H42, &H43, 3}, read())
+
+        peer.Write(New Byte() {&H41, &H42})
+        RaiseDataReceived(owner, instance, 2)
+        Assert.Equal(0, available())
+    End Sub
+
     <Fact>
     Public Sub WelteRioSerial_ReceivesFramedPacketsWhole()
         Dim serial As New WelteRio.Serial()
         Using peer As New PtyPeer(True)
             Assert.True(serial.Serial_Open(peer.Port, WelteRio.Serial.baudrate._9600, IO.Ports.Parity.None, WelteRio.Serial.databits._8, WelteRio.Serial.Stopbits.one, 2, 3, 1000))
-            peer.Write(New Byte() {&H41, 2, &H42})
-            Dim rest = Threading.Tasks.Task.Delay(200).ContinueWith(Sub(t) peer.Write(New Byte() {&H43, 3}))
-            RaiseDataReceived(GetType(WelteRio.Serial), serial, 3)
-            Assert.Equal(New Byte() {2, &H42, &H43, 3}, serial.Readavailable())
-
-            peer.Write(New Byte() {&H41, &H42})
-            RaiseDataReceived(GetType(WelteRio.Serial), serial, 2)
-            Assert.Equal(0, serial.available)
+            AssertFramedPacketsWhole(peer, GetType(WelteRio.Serial), serial, AddressOf serial.Readavailable, Function() serial.available)
             Assert.True(serial.Serial_Close())
         End Using
     End Sub
@@ -102,14 +107,7 @@ Public Class SerialTests
     Public Sub CommunicationSerial_ReceivesFramedMessagesWhole()
         Using peer As New PtyPeer(True)
             Assert.True(CommSerial.Serial_Open(peer.Port, CommSerial.baudrate._9600, IO.Ports.Parity.None, CommSerial.databits._8, CommSerial.Stopbits.one, 2, 3, 1000))
-            peer.Write(New Byte() {&H41, 2, &H42})
-            Dim rest = Threading.Tasks.Task.Delay(200).ContinueWith(Sub(t) peer.Write(New Byte() {&H43, 3}))
-            RaiseDataReceived(GetType(CommSerial), Nothing, 3)
-            Assert.Equal(New Byte() {2, &H42, &H43, 3}, CommSerial.Readavailable())
-
-            peer.Write(New Byte() {&H41, &H42})
-            RaiseDataReceived(GetType(CommSerial), Nothing, 2)
-            Assert.Equal(0, CommSerial.available)
+            AssertFramedPacketsWhole(peer, GetType(CommSerial), Nothing, AddressOf CommSerial.Readavailable, Function() CommSerial.available)
             Assert.True(CommSerial.Serial_Close())
         End Using
     End Sub
